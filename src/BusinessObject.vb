@@ -2661,7 +2661,7 @@ Public Class BusinessObject
         If m_PKCreateMode = PrimaryKeyCreateMode.SQLIDENTITY _
                 AndAlso m_PrimaryKeyFields.Count = 1 Then
             ' save the PK for the record inserted in the database
-            m_intLastIdPK = Utility.CNull(DBEngine.GetValue("SELECT IDENT_CURRENT('" & m_strTableName & "') as LastId"), -1)
+            m_intLastIdPK = CNull(DBEngine.GetValue("SELECT IDENT_CURRENT('" & m_strTableName & "') as LastId"), -1)
 
         End If
 

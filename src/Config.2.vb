@@ -1,6 +1,8 @@
 Imports System.IO
 Imports Calrevel.DB
 
+Namespace Global
+
 ''' <summary>
 ''' Encapsulates configuration information.
 ''' </summary>
@@ -730,8 +732,8 @@ Friend NotInheritable Class Config
         ' This matches the folder anywhere in the path, ignoring case, not only as a prefix. With
         ' ProgramFiles as "C:\Program Files", both "C:\Program Files\App\" and "C:\Program Files
         ' (x86)\App\" match, because the shorter name is a substring of the longer.
-        If (currentFilePath.IndexOf(strProgFilesPath, StringComparison.OrdinalIgnoreCase) <> -1 OrElse
-            currentFilePath.IndexOf(strCommonProgFilesPath, StringComparison.OrdinalIgnoreCase) <> -1) Then
+        If ((strProgFilesPath <> "" AndAlso currentFilePath.IndexOf(strProgFilesPath, StringComparison.OrdinalIgnoreCase) <> -1) OrElse
+            (strCommonProgFilesPath <> "" AndAlso currentFilePath.IndexOf(strCommonProgFilesPath, StringComparison.OrdinalIgnoreCase) <> -1)) Then
             Return True
         End If
 
@@ -837,3 +839,5 @@ Friend NotInheritable Class Config
     Friend Const DIR_TEMP As String = "Temp"
 
 End Class
+
+End Namespace

@@ -160,7 +160,7 @@ Public NotInheritable Class Config
     End Function
 
     Public Shared Function GetApplicationName(ByVal applicationType As ApplicationType) As String
-        Return Global.Config.GetApplicationName(applicationType)
+        Return Global.Config.GetApplicationName(CType(applicationType, Global.Config.ApplicationType))
     End Function
 
     Public Shared Function GetApplicationName(ByVal appId As String) As String
@@ -168,7 +168,7 @@ Public NotInheritable Class Config
     End Function
 
     Public Shared Function GetDatabaseTypeName(ByVal databaseType As DatabaseType) As String
-        Return Global.Config.GetDatabaseTypeName(databaseType)
+        Return Global.Config.GetDatabaseTypeName(CType(databaseType, Global.Config.DatabaseType))
     End Function
 
     Public Shared Function GetDatabaseTypeName(ByVal dbType As String) As String

@@ -2,6 +2,8 @@ Imports System.IO
 Imports System.Net
 Imports System.Text.RegularExpressions
 
+Namespace Global
+
 ''' <summary>
 ''' wrapper for File and IO functions
 ''' </summary>
@@ -705,3 +707,5 @@ Friend NotInheritable Class FileIO
     End Function
 
 End Class
+
+End Namespace

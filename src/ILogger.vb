@@ -1,6 +1,8 @@
 #Region " Imports "
 #End Region
 
+Namespace Global
+
 ''' <summary>
 ''' These values match the public Calrevel.Common.LogLevel one for one.
 ''' </summary>
@@ -37,3 +39,5 @@ Friend Interface ILogger
    Sub WriteException(ByVal severity As LogLevel, ByVal ex As Exception, ByVal message As String, Optional ByVal includeStackTrace As Boolean = True)
 
 End Interface
+
+End Namespace

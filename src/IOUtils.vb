@@ -25,6 +25,8 @@ Friend NotInheritable Class IOUtils
 
             If (appPath.ToLower.StartsWith("file:\")) Then
                 appPath = appPath.Substring("file:\".Length)
+            ElseIf (appPath.ToLower.StartsWith("file:/")) Then
+                appPath = appPath.Substring("file:".Length)
             End If
 
             If (Directory.Exists(appPath)) Then

@@ -103,7 +103,7 @@ Friend NotInheritable Class VDFUtils
         Return vdfName
     End Function
 
-    Friend Shared Function ParseDBOutput(ByVal inputData As String, ByRef dbServer As String, ByRef dbPassword As String, ByRef dbName As String, ByRef dbUser As String, ByRef dbProvider As String, ByRef integratedSecurity As Boolean) As Boolean
+    Friend Shared Function ParseDBOutput(ByVal inputData As String, ByRef dbServer As String, ByRef dbName As String, ByRef dbUser As String, ByRef dbPassword As String, ByRef dbProvider As String, ByRef integratedSecurity As Boolean) As Boolean
         Dim commaPos, EqualPos As Integer
         Dim nameValueSeparator As String
         Dim nameString, valueString As String

@@ -4,5 +4,5 @@
 set -e
 cd "$(dirname "$0")"
 bash stubs/mariadb.sh
-export MONO_IOMAP=all MONO_REGISTRY_PATH=/tmp/calrevel-registry-tests
+export MONO_IOMAP=all MONO_REGISTRY_PATH=/tmp/calrevel-registry-${CALREVEL_DB:-calrevel}
 xvfb-run -a dotnet test tests "$@"

@@ -1,8 +1,9 @@
 #!/bin/bash
 # Stand-in for the product's SQL Server: starts a private MariaDB on 127.0.0.1 (port CALREVEL_DB_PORT, default 3306)
-# unless it already runs, then recreates database calrevel from schema.sql with user calrevel / password calrevel.
+# unless it already runs, then recreates database calrevel (CALREVEL_DB) from schema.sql with user calrevel / password calrevel.
 set -e
 PORT=${CALREVEL_DB_PORT:-3306}
+DB=${CALREVEL_DB:-calrevel}
 DIR=/tmp/calrevel-mariadb-$PORT
 SOCK=$DIR/mysqld.sock
 sql() { mariadb --no-defaults -uroot -S "$SOCK" "$@"; }
@@ -16,13 +17,13 @@ if ! sql -e 'SELECT 1' >/dev/null 2>&1; then
   for i in $(seq 60); do sql -e 'SELECT 1' >/dev/null 2>&1 && break; sleep 0.5; done
   sql -e 'SELECT 1' >/dev/null || { cat "$DIR/error.log" >&2; exit 1; }
 fi
-sql <<'SQL'
-DROP DATABASE IF EXISTS calrevel;
-CREATE DATABASE calrevel CHARACTER SET utf8mb4;
+sql <<SQL
+DROP DATABASE IF EXISTS $DB;
+CREATE DATABASE $DB CHARACTER SET utf8mb4;
 CREATE USER IF NOT EXISTS 'calrevel'@'%' IDENTIFIED BY 'calrevel';
 CREATE USER IF NOT EXISTS 'calrevel'@'localhost' IDENTIFIED BY 'calrevel';
 CREATE USER IF NOT EXISTS 'calrevel'@'127.0.0.1' IDENTIFIED BY 'calrevel';
-GRANT ALL ON calrevel.* TO 'calrevel'@'%', 'calrevel'@'localhost', 'calrevel'@'127.0.0.1';
+GRANT ALL ON \`$DB\`.* TO 'calrevel'@'%', 'calrevel'@'localhost', 'calrevel'@'127.0.0.1';
 SQL
-sql calrevel <"$(dirname "$0")/schema.sql"
-echo "MariaDB ready on 127.0.0.1:$PORT, database calrevel"
+sql "$DB" <"$(dirname "$0")/schema.sql"
+echo "MariaDB ready on 127.0.0.1:$PORT, database $DB"

@@ -25,7 +25,7 @@ Friend Module TestEnv
     ''' <summary>The VDF content for the stand-in's database (R= names its provider).</summary>
     Friend ReadOnly Property DbConfig As String
         Get
-            Return "|S=127.0.0.1|D=calrevel|U=calrevel|P=calrevel|R=SqlServerStandIn|I=N|"
+            Return "|S=127.0.0.1|D=" & If(Environment.GetEnvironmentVariable("CALREVEL_DB"), "calrevel") & "|U=calrevel|P=calrevel|R=SqlServerStandIn|I=N|"
         End Get
     End Property
 

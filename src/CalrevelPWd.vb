@@ -116,7 +116,7 @@ Public Class CalrevelPwd
                 strTime = "Short Time"
         End Select
 
-        strDate = VB6.Format(Now, "Short Date") & " " & VB6.Format(Now, strTime)
+        strDate = VB6.Format(dtDateTime, "Short Date") & " " & VB6.Format(dtDateTime, strTime)
 
         SetDateFormat = strDate
         Exit Function

@@ -216,7 +216,7 @@ Friend NotInheritable Class FileIO
             Dim extension As String = IO.Path.GetExtension(sourceFile)
             Dim dirName As String = IO.Path.GetDirectoryName(sourceFile)
 
-            targetFile = IO.Path.Combine(dirName, fileName & "_" & DateTime.Now.ToString("yyyyMMddHHss") & extension)
+            targetFile = IO.Path.Combine(dirName, fileName & "_" & DateTime.Now.ToString("yyyyMMddHHmmss") & extension)
             ' If the timestamped name is taken, a GUID suffix is used instead. The target is
             ' removed first because File.Move throws when the destination exists.
             If IO.File.Exists(targetFile) Then

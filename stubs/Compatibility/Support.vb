@@ -8,6 +8,8 @@ Namespace Microsoft.VisualBasic.Compatibility.VB6
         Public Function Format(ByVal Expression As Object, Optional ByVal Style As String = "",
                                Optional ByVal DayOfWeek As FirstDayOfWeek = FirstDayOfWeek.Sunday,
                                Optional ByVal WeekOfYear As FirstWeekOfYear = FirstWeekOfYear.Jan1) As String
+            ' VB6's "Medium Time" is 12-hour hours and minutes with AM/PM; Strings.Format's is the long time.
+            If String.Equals(Style, "Medium Time", StringComparison.OrdinalIgnoreCase) Then Style = "hh:mm tt"
             Return Strings.Format(Expression, Style)
         End Function
 

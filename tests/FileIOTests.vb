@@ -121,4 +121,13 @@ Public Class FileIOTests
         Assert.Contains(d, err)
     End Sub
 
+    <Fact>
+    Public Sub F2_ShareDirectoryToEveryone()
+        Dim ex As Exception = Nothing, msg As String = Nothing
+        Assert.False(FileIO.ShareDirectoryToEveryone(Root, "CalTest", ex))
+        Assert.IsType(Of NotImplementedException)(ex)
+        Assert.False(FileIO.ShareDirectoryToEveryone(Root, "CalTest", msg))
+        Assert.Equal(ex.Message, msg)
+    End Sub
+
 End Class

@@ -13,7 +13,7 @@ Public Class CalrevelPwdTests
     <Fact>
     Public Sub L7_CalrevelPwd()
         Dim at As New Date(2023, 3, 7, 15, 59, 0)
-        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture, lcAll As String = Environment.GetEnvironmentVariable("LC_ALL")
         Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
         Try
             Dim gb As CalrevelPwd = Generated("en_GB.UTF-8", at)
@@ -30,7 +30,7 @@ Public Class CalrevelPwdTests
             Assert.False(us.Generate())
             Assert.False(us.ValidatePIN(5373))
         Finally
-            Environment.SetEnvironmentVariable("LC_ALL", Nothing)
+            Environment.SetEnvironmentVariable("LC_ALL", lcAll)
             Thread.CurrentThread.CurrentCulture = culture
         End Try
     End Sub

@@ -9,9 +9,20 @@
 #include <locale.h>
 #include <langinfo.h>
 
+/* Opens a Windows file name: a backslash is a folder separator there, as MONO_IOMAP makes it for .NET. */
+static FILE *wopen(const char *file, const char *mode)
+{
+    char *s = strdup(file), *p;
+    FILE *f;
+    for (p = s; *p; p++) if (*p == '\\') *p = '/';
+    f = fopen(s, mode);
+    free(s);
+    return f;
+}
+
 static char *load(const char *file, long *n)
 {
-    FILE *f = file ? fopen(file, "rb") : NULL;
+    FILE *f = file ? wopen(file, "rb") : NULL;
     char *t;
     *n = 0;
     if (!f) return NULL;
@@ -165,7 +176,7 @@ int WritePrivateProfileStringA(const char *sec, const char *key, const char *val
     if (!key) a = sa, b = se;
     else if (ka) a = ka, b = kb;
     else a = b = sa ? ins : t + n, nl = a > t && a[-1] != '\n';
-    if (!(f = fopen(file, "wb"))) { free(t); return 0; }
+    if (!(f = wopen(file, "wb"))) { free(t); return 0; }
     fwrite(t, 1, a - t, f);
     if (nl) fputs(eol, f);
     if (key && !sa) fprintf(f, "[%s]%s", sec, eol);

@@ -132,10 +132,22 @@ Namespace Global.Calrevel.Data
         Private Function Fill(ByVal command As DbCommand) As DCList
             Using reader As DbDataReader = command.ExecuteReader()
                 Dim table As New DataTable
-                table.Load(reader)
+                Call New ReaderAdapter().FillTable(table, reader)
                 Return New DCList(table)
             End Using
         End Function
+
+        ''' <summary>
+        ''' Fills as a data adapter does, with column names and types only (DataTable.Load would add the
+        ''' source's NOT NULL, key and read-only rules, and callers add rows of their own to the table).
+        ''' </summary>
+        Private Class ReaderAdapter
+            Inherits DataAdapter
+
+            Public Sub FillTable(ByVal table As DataTable, ByVal reader As IDataReader)
+                Fill(table, reader)
+            End Sub
+        End Class
 
         Public Function GetList(ByVal sql As String, ByRef list As DCList) As Boolean
             ClearError()
@@ -246,7 +258,12 @@ Namespace Global.Calrevel.Data
             Return m_results.FieldValue(field)
         End Function
 
-        Public Function ResultsValueNoNull(ByVal field As Object, Optional ByVal defaultValue As Object = "") As Object
+        ''' <summary>A NULL gives defaultValue, or when none is given the empty value of the column's type: 0 for a number, else "".</summary>
+        Public Function ResultsValueNoNull(ByVal field As Object, Optional ByVal defaultValue As Object = Nothing) As Object
+            If defaultValue Is Nothing Then
+                Dim code As TypeCode = Type.GetTypeCode(If(TypeOf field Is String, m_results.DataTable.Columns(CStr(field)), m_results.DataTable.Columns(CInt(field))).DataType)
+                defaultValue = If(code >= TypeCode.SByte AndAlso code <= TypeCode.Decimal, CObj(0), "")
+            End If
             Return m_results.FieldValueNoNull(field, defaultValue)
         End Function
 

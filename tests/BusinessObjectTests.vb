@@ -118,4 +118,35 @@ Public Class BusinessObjectTests
         Assert.Equal(0L, Engine.GetValue("SELECT COUNT(*) FROM tblUser_Group WHERE UserGroup_strCode LIKE 'BO%'"))
     End Sub
 
+    <Fact>
+    Public Sub D4_SaveErrorsAndAdditionalSql()
+        Dim bo As BusinessObject = Group()
+        bo.PrSet("UserGroup_strCode", "BOK")
+        bo.PrSet("UserGroup_strName", "[SQL]UPPER(N'abc')")
+        bo.PlaceHolderDelegates.Add("{who}", Function(b) "N'" & CStr(b.Pr("UserGroup_strCode")).ToLower & "'")
+        bo.Save("INSERT", New List(Of String) From {"INSERT INTO tblUser_GroupMember VALUES ('BOM', [PK], {who})"})
+        Assert.Equal("ABC~BOK~bok", Engine.GetValue("SELECT CONCAT_WS('~', UserGroup_strName, m.UserGroup_strCode, Member_strName) FROM tblUser_Group g JOIN tblUser_GroupMember m ON m.UserGroup_strCode = g.UserGroup_strCode"))
+
+        Dim ex = Assert.Throws(Of BusinessObjectSaveException)(Sub() bo.Save("DELETE"))
+        Assert.Equal((DBErrorType.FK_CONSTRAINT, True), (ex.DBErrorType, ex.DBErrorNumbers.Contains(547)))
+        Assert.Contains("could not be deleted", ex.Message)
+
+        bo.PrSet("UserGroup_strCode", "BOL")
+        ex = Assert.Throws(Of BusinessObjectSaveException)(Sub() bo.Save("A", New List(Of String) From {
+            "INSERT INTO tblUser_GroupMember VALUES ('BON', [PK], NULL)", "INSERT INTO tblUser_GroupMember VALUES ('BON', [PK], NULL)"}))
+        Assert.Equal(DBErrorType.DUPLICATE_KEY, ex.DBErrorType)
+        Assert.Equal(1L, Engine.GetValue("SELECT COUNT(*) FROM tblUser_Group WHERE UserGroup_strCode LIKE 'BO%'"))
+
+        bo = Group()
+        bo.PrSet("UserGroup_strName", "x")
+        Assert.Equal(DBErrorType.MISSING_ARGS_ERROR, Assert.Throws(Of BusinessObjectSaveException)(Sub() bo.Save("DELETE")).DBErrorType)
+        bo.PrSet("UserGroup_strCode", "BOZ")
+        Assert.Equal(DBErrorType.MISSING_ARGS_ERROR, Assert.Throws(Of BusinessObjectSaveException)(Sub() bo.Save("X")).DBErrorType)
+        bo.PrSet("UserGroup_strName", "x")
+        Assert.StartsWith("An error was encountered while attempting to save", Assert.Throws(Of BusinessObjectSaveException)(Sub() bo.Save("UPDATE")).Message)
+        bo.ErrorIfFieldNotExist = False
+        bo.PrSet("UserGroup_strName", "x")
+        bo.Save("UPDATE")
+    End Sub
+
 End Class

@@ -1,5 +1,8 @@
 ' Stand-in for SQL Server's client provider over MariaDB: a command that rewrites its T-SQL at execution time and
 ' hands it on to MySqlConnector.
+' Return codes: MariaDB procedures have none, so a procedure gives SQL Server's RETURN n through an OUT parameter
+' named RETURN_VALUE, declared last (INFORMATION_SCHEMA.PARAMETERS does not show it); the command's ReturnValue
+' parameter gets its value, or 0 (success) when the procedure has no such parameter or leaves it NULL.
 Imports System.Data.Common
 Imports MySqlConnector
 
@@ -81,28 +84,44 @@ Public Class SqlServerStandInCommand
         Return Run(Function() Inner.ExecuteScalar())
     End Function
 
-    ' MariaDB procedures have no return code: the ReturnValue parameter stays out of the call and gets SQL Server's
-    ' 0 for success. MySqlExceptions come back as SqlServerStandInException with SQL Server's error number.
+    ' Each procedure call gets an output parameter RETURN_VALUE (MySqlConnector leaves it out when the procedure has
+    ' none) that gives the ReturnValue parameter its value. MySqlExceptions come back as SqlServerStandInException
+    ' with SQL Server's error number.
     Private Function Run(Of T)(execute As Func(Of T)) As T
         Dim all = Inner.Parameters.Cast(Of MySqlParameter).ToArray()
         Dim returns = all.Where(Function(p) p.Direction = ParameterDirection.ReturnValue).ToArray()
         For Each p In returns
             Inner.Parameters.Remove(p)
         Next
-        Inner.CommandText = TSqlRewriter.Rewrite(CommandText)
+        Dim returnCode As New MySqlParameter("@RETURN_VALUE", DBNull.Value) With {.Direction = ParameterDirection.Output}
+        If CommandType = CommandType.StoredProcedure Then Inner.Parameters.Add(returnCode)
+        Inner.CommandText = TSqlRewriter.Rewrite(CommandText, AddressOf ProcedureParameters)
         Try
             Dim result = execute()
             For Each p In returns
-                p.Value = 0
+                p.Value = If(IsDBNull(returnCode.Value), 0, returnCode.Value)
             Next
             Return result
         Catch ex As MySqlException
             Throw New SqlServerStandInException(ex)
         Finally
-            If returns.Length > 0 Then
-                Inner.Parameters.Clear()
-                Inner.Parameters.AddRange(all)
-            End If
+            Inner.Parameters.Clear()
+            Inner.Parameters.AddRange(all)
         End Try
+    End Function
+
+    ' The parameters ({name, mode}) of a procedure of the connection's database in declared order, for EXEC.
+    Private Function ProcedureParameters(name As String) As List(Of String())
+        Dim list As New List(Of String())
+        Using command As New MySqlCommand("SELECT PARAMETER_NAME, PARAMETER_MODE FROM INFORMATION_SCHEMA.PARAMETERS WHERE SPECIFIC_SCHEMA = DATABASE()" &
+                                          " AND SPECIFIC_NAME = @name AND ORDINAL_POSITION > 0 ORDER BY ORDINAL_POSITION", Inner.Connection, Inner.Transaction)
+            command.Parameters.AddWithValue("@name", name)
+            Using reader = command.ExecuteReader()
+                While reader.Read()
+                    list.Add({reader.GetString(0), reader.GetString(1)})
+                End While
+            End Using
+        End Using
+        Return list
     End Function
 End Class

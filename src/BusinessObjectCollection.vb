@@ -56,6 +56,7 @@ Public Class BusinessObjectCollection
     Public Function Add(ByVal value As Object) As Integer Implements System.Collections.IList.Add
         m_colDataObjects.Add(CType(value, BusinessObject))
         OnItemAdded(CType(value, BusinessObject))
+        Return m_colDataObjects.Count - 1
     End Function
     ''' <summary>
     ''' Copies the items before emptying the list, so each removal hook runs after the

@@ -47,7 +47,7 @@ Public Class TransactionalBusinessObject
         Dim sqlList = Me.GetSQLBuffer
         If Not Me.Parent Is Nothing Then
             Dim transactParent = CType(Me.Parent, ITransactionalBusinessObjectParent)
-            For Each str In sqlList
+            For Each str As String In sqlList
                 transactParent.AddToBuffer(Me.ReplaceDelegateTags(str))
             Next
 
@@ -61,7 +61,7 @@ Public Class TransactionalBusinessObject
     Public Function GetBufferContents() As String
         Dim sb = New System.Text.StringBuilder
 
-        For Each str In Me.GetSQLBuffer()
+        For Each str As String In Me.GetSQLBuffer()
             sb.AppendLine(str)
         Next
 
@@ -103,13 +103,13 @@ Public Class TransactionalBusinessObject
                 If Not String.IsNullOrEmpty(dataFieldName) Then
                     ' Booleans are stored as "Y" or "N", and emptyIsNull does not apply to them.
                     If TypeOf value Is Boolean Then
-                        Me.PrSet(dataFieldName, If(CBool(value), "Y", "N"))
+                        Me.PrSet(dataFieldName, If(CBool(CObj(value)), "Y", "N"))
                     Else
                         If emptyIsNull Then
                             ' With emptyIsNull, Nothing, an empty ToString, DateTime.MinValue and
                             ' Integer 0 all become DBNull. Other numeric types, such as a Long of
                             ' 0, are written as values.
-                            If value Is Nothing OrElse String.IsNullOrEmpty(value.ToString) OrElse ((TypeOf value Is DateTime) AndAlso value = DateTime.MinValue) OrElse ((TypeOf value Is Integer) AndAlso value = 0) Then
+                            If value Is Nothing OrElse String.IsNullOrEmpty(value.ToString) OrElse ((TypeOf value Is DateTime) AndAlso CObj(value) = DateTime.MinValue) OrElse ((TypeOf value Is Integer) AndAlso CObj(value) = 0) Then
                                 Me.PrSet(dataFieldName, DBNull.Value)
                             Else
                                 Me.PrSet(dataFieldName, value)

@@ -133,6 +133,14 @@ Namespace Global.Calrevel.Data
             Using reader As DbDataReader = command.ExecuteReader()
                 Dim table As New DataTable
                 table.Load(reader)
+                ' Load takes the schema's keys, NOT NULL and lengths; a DCList holds plain rows that callers
+                ' extend with blank rows filled field by field, so none of them stays.
+                table.Constraints.Clear()
+                For Each column As DataColumn In table.Columns
+                    column.AllowDBNull = True
+                    column.AutoIncrement = False
+                    column.MaxLength = -1
+                Next
                 Return New DCList(table)
             End Using
         End Function

@@ -17,6 +17,9 @@ Friend Module TSqlRewriter
         s = DboPrefix(s)
         s = OwnDatabaseOnly(s, "COLUMNS", "TABLE_SCHEMA")
         s = ScopeIdentity(s)
+        s = IdentCurrent(s)
+        s = GetDate(s)
+        s = StatementBreaks(s)
         Return Regex.Replace(s, "'\x01(\d+)'", Function(m) literals(CInt(m.Groups(1).Value)))
     End Function
 
@@ -39,5 +42,21 @@ Friend Module TSqlRewriter
 
     Private Function ScopeIdentity(s As String) As String
         Return Regex.Replace(s, "\bSCOPE_IDENTITY\s*\(\s*\)", "LAST_INSERT_ID()", Opt)
+    End Function
+
+    ' IDENT_CURRENT('t'): the last identity value given out in table t, by any session.
+    Private Function IdentCurrent(s As String) As String
+        Return Regex.Replace(s, "\bIDENT_CURRENT\s*\(\s*('\x01\d+')\s*\)",
+                             "(SELECT AUTO_INCREMENT - 1 FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = $1)", Opt)
+    End Function
+
+    Private Function GetDate(s As String) As String
+        Return Regex.Replace(s, "\bGETDATE\s*\(\s*\)", "NOW()", Opt)
+    End Function
+
+    ' SQL Server runs statements written one after another without ";": a line that starts an INSERT, UPDATE or
+    ' DELETE after a line that ends another statement begins a new one.
+    Private Function StatementBreaks(s As String) As String
+        Return Regex.Replace(s, "(?<=[^;\s])(\s*\n\s*)(?=(?:INSERT|UPDATE|DELETE)\b)", ";$1", Opt)
     End Function
 End Module

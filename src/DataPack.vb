@@ -443,7 +443,7 @@ Public Class DataPack
         ' Any exception from the save is swallowed. The caller only sees False, with no
         ' detail.
         Try
-            m_objBusiness.Save(strMode)
+            m_objBusiness.Save(If(strMode = "", "AUTODETECT", strMode))
             Return True
         Catch
             Return False
@@ -816,7 +816,7 @@ Err_:
                     _customAuditor.Init(_auditDatetimeStamp, _programUsedLocalLangText, _programDllName, _userId, String.Empty, _workstation)
                     _customAuditor.SetDbEngine(_dbEngine)
                     For Each detail As AuditDetail In _auditDetailCollection
-                        _customAuditor.Add(detail.mstrDBAction_IUD, _
+                        _customAuditor.Add(detail.DbAction, _
                                            detail.TableName, _
                                            detail.RecordsAffectedFieldValueList, _
                                            String.Empty)

@@ -85,7 +85,7 @@ Public Class CollectionTests
             Sql("DELETE FROM tblCollLog")
             loaded(0).PrSet("Item_strName", "Changed")
             loaded(1).PrSet("Item_strName", New String("x"c, 30))
-            Assert.Throws(Of BusinessObjectSaveException)(Sub() loaded.Save(New List(Of BusinessObject)))
+            Assert.Throws(Of BusinessObjectSaveException)(Sub() loaded.Save(New List(Of BusinessObject), loaded.Items))
             Assert.Equal("A1|Name A1;A2|Name A2", Rows("SELECT Item_strCode, Item_strName FROM tblCollItem ORDER BY 1"))
             Assert.Equal("", Rows("SELECT Log_strText FROM tblCollLog"))
 

@@ -31,6 +31,8 @@ Friend Module TSqlRewriter
         s = PatIndex(s, literals)
         s = LikeCharacterClass(s, literals)
         s = ExecProcedure(s, procParams)
+        s = GetDate(s)
+        s = StatementBreaks(s)
         Return Regex.Replace(s, "'\x01(\d+)'", Function(m) literals(CInt(m.Groups(1).Value)))
     End Function
 
@@ -225,5 +227,15 @@ Friend Module TSqlRewriter
     Private Function Literal(literals As List(Of String), text As String) As String
         literals.Add("'" & text.Replace("\", "\\").Replace("'", "''") & "'")
         Return "'" & ChrW(1) & (literals.Count - 1) & "'"
+    End Function
+
+    Private Function GetDate(s As String) As String
+        Return Regex.Replace(s, "\bGETDATE\s*\(\s*\)", "NOW()", Opt)
+    End Function
+
+    ' SQL Server runs statements written one after another without ";": a line that starts an INSERT, UPDATE or
+    ' DELETE after a line that ends another statement begins a new one.
+    Private Function StatementBreaks(s As String) As String
+        Return Regex.Replace(s, "(?<=[^;\s])(\s*\n\s*)(?=(?:INSERT|UPDATE|DELETE)\b)", ";$1", Opt)
     End Function
 End Module

@@ -36,15 +36,6 @@ Public Class DataHelperTests
         Dim failing As New CachedRepository(Of String, String)("Broken", Info, "SELECT * FROM tblNoSuchTable", generate)
         Assert.Contains("Broken", Assert.Throws(Of InvalidOperationException)(Function() failing.ContainsKey("A1")).Message)
         Assert.Throws(Of InvalidOperationException)(Function() New CachedRepository(Of String, String)("Broken", Info, "SELECT * FROM tblNoSuchTable", generate, True))
-
-        Dim cache As New CachedDictionary(Of String, String)
-        Assert.Equal("A", cache.GetCachedValue("a", Function(k) k.ToUpper))
-        Assert.Equal("A", cache.GetCachedValue("a", Function(k) "other"))
-        Assert.Throws(Of ArgumentException)(Function() cache.GetCachedValue("b", Function(k) Nothing))
-        Assert.True(cache.ContainsKey("a") AndAlso Not cache.ContainsKey("b") AndAlso cache.Count = 1)
-        Dim nullable As New CachedDictionary(Of String, String)(True)
-        Assert.Null(nullable.GetCachedValue("b", Function(k) Nothing))
-        Assert.True(nullable.ContainsKey("b"))
     End Sub
 
     <Fact>

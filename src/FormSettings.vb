@@ -66,7 +66,7 @@ Public Class FormSettings
                        Return False
                    End If
 
-                   If objList.RowCount = 0 Then
+                   If Not objList.MoveNext Then
                        Return True
                    End If
 

@@ -13,11 +13,13 @@ Public Class LangDisplayNameAttribute
     Private ReadOnly _displayName As String
 
     Public Sub New(ByVal code As Integer, ByVal displayName As String)
+        MyBase.New(displayName)
         _code = code
         _displayName = displayName
     End Sub
 
     Public Sub New(ByVal code As Integer, ByVal sectionName As String, ByVal displayName As String)
+        MyBase.New(displayName)
         _code = code
         _sectionName = sectionName
         _displayName = displayName

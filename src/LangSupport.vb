@@ -1421,12 +1421,12 @@ Public Class LangSupport
         ' Get the an optional dictionary suplied by the caller
         Dim theSuppliedLang As String = "", qualifiedFilename As String
 
-        ' A named language is looked up in the store under the bare file name, without path.
-        ' Nothing is loaded here. When no entry exists under that name, the search continues
+        ' A named language is looked up in the store under its file name as SelectLanguage
+        ' builds it. Nothing is loaded here. When no entry exists under that name, the search continues
         ' with the user, base and English chain below.
         If Not String.IsNullOrEmpty(LangName) Then
             ' starting with version 16.00.08 language file simply named "English_VISTAP.XML" etc are no longer used 
-            qualifiedFilename = LangName & "_" & _applicationSuffix & ".XML"
+            qualifiedFilename = UCase(m_strLangPath & LangName & "_" & _applicationSuffix) & ".XML"
             suppliedDict = GetLangDictionaryFromStore(qualifiedFilename)
             If Not suppliedDict Is Nothing Then
                 implietDict = suppliedDict.Language

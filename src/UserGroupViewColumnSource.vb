@@ -242,10 +242,10 @@ Public Class UserGroupViewColumnSource
             GetSelectedUserGroupRestrictedFieldCodesHeadOffice = visibleField
         Else
             ' return hidden row
-            Dim defaultColumns As List(Of UserGroupViewColumnInfo) = GetDefaultRestrictedFields(form, dbEngine, Nothing)
-            ' The hidden list is measured against the tblViewColumn defaults from
-            ' GetDefaultRestrictedFields, so it is the default columns minus this group's visible
-            ' ones.
+            Dim defaultColumns As List(Of UserGroupViewColumnInfo) = GetDefaultRestrictedFieldsHeadOffice(form, dbEngine, Nothing)
+            ' The hidden list is measured against the head-office defaults from
+            ' GetDefaultRestrictedFieldsHeadOffice, so it is the default columns minus this group's
+            ' visible ones.
             For Each column As UserGroupViewColumnInfo In defaultColumns
                 If Not visibleField.Contains(column.FieldName) Then
                     GetSelectedUserGroupRestrictedFieldCodesHeadOffice.Add(column.FieldName)

@@ -15,10 +15,10 @@ Public Class WaitDialog
             If _timer Is Nothing Then
                 _timer = New System.Timers.Timer()
                 AddHandler _timer.Elapsed, Sub(sender As Object, e As System.Timers.ElapsedEventArgs) Hide()
-                _timer.Interval = timeoutInSeconds * 1000
             Else
                 _timer.Stop()
             End If
+            _timer.Interval = timeoutInSeconds * 1000
             _timer.Start()
             Dim t = New Thread(AddressOf ShowWaitDialog)
             t.Start(message)

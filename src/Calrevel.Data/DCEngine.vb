@@ -7,6 +7,7 @@ Namespace Global.Calrevel.Data
     ''' Database access over ADO.NET. The connect string is the ADO form that Config builds
     ''' ("Provider=…;Server=…;Database=…;UID=…;PWD=…;"): SQL Server's OLE DB providers mean
     ''' System.Data.SqlClient, any other Provider is the invariant name of a registered provider.
+    ''' A new engine takes it from the configuration of its AppId (UseINI) until given one.
     ''' Errors are logged to the DCEngine log and reported through DBErrorType and DBErrorNumbers.
     ''' </summary>
     Public Class DCEngine
@@ -21,7 +22,7 @@ Namespace Global.Calrevel.Data
         Private m_strConnectionString As String = ""
 
         Public Property AppId As String = ""
-        Public Property UseINI As Boolean
+        Public Property UseINI As Boolean = True
         Public Property DBErrorType As DBErrorType = DBErrorType.NONE
         Public Property DBErrorNumbers As New List(Of Integer)
 

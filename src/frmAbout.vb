@@ -176,11 +176,11 @@ Friend Class frmAbout
     Private Sub lblSupportURL_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles lblSupportURL.LinkClicked
         ' The "open" verb lets the shell hand the address to the default browser; the return code
         ' is ignored.
-        Call ShellExecute(0, "open", SupportURL, vbNullString, vbNullString, SW_SHOWNORMAL)
+        Call ShellExecute(0, "open", SupportURL, "", "", SW_SHOWNORMAL)
     End Sub
 
     Private Sub lblURL_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles lblURL.LinkClicked
-        Call ShellExecute(0, "open", mstrURL, vbNullString, vbNullString, SW_SHOWNORMAL)
+        Call ShellExecute(0, "open", mstrURL, "", "", SW_SHOWNORMAL)
     End Sub
 
     Private Sub lblProductInfo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lblProductInfo.LinkClicked

@@ -38,18 +38,27 @@ Public Class DialogTests
                                               End Sub
             Dim shown As Object() = Nothing
             Dim read As Action(Of Form) = Sub(f)
-                                              Dim form As Object = f, link As LinkLabel = f.Controls.Find("lblProductInfo", True)(0)
-                                              GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(link, {New LinkLabelLinkClickedEventArgs(link.Links(0))})
-                                              shown = {f.Text, link.Text, f.Controls.Find("lblAppVersion", True)(0).Text, f.Controls.Find("lblAppPackage", True)(0).Text,
-                                                       f.Controls.Find("lblAppPackageVersion", True)(0).Text, form.SupportUserName, form.SupportPassword,
-                                                       form.SupportURL, form.ProductDetails, form.UserName, form.CalrevelLite}
+                                              Dim form As Object = f, find = Function(name As String) f.Controls.Find(name, True)(0)
+                                              For Each link As LinkLabel In {find("lblSupportURL"), find("lblURL"), find("lblProductInfo")}
+                                                  GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(link, {New LinkLabelLinkClickedEventArgs(link.Links(0))})
+                                              Next
+                                              shown = {f.Text, find("lblProductInfo").Text, find("lblAppVersion").Text, find("lblAppPackage").Text, find("lblAppPackageVersion").Text,
+                                                       form.SupportUserName, form.SupportPassword, form.SupportURL, form.ProductDetails, form.UserName, form.CalrevelLite}
                                               f.Close()
                                           End Sub
+            ' Links go to the shell, here an xdg-open that notes the address.
+            Dim bin As String = Path.Combine(Root, "bin"), opened As String = Path.Combine(Root, "opened.txt")
+            Directory.CreateDirectory(bin)
+            File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> " & opened & vbLf)
+            Process.Start("chmod", "+x " & Path.Combine(bin, "xdg-open")).WaitForExit()
+            Environment.SetEnvironmentVariable("PATH", bin & ":" & Environment.GetEnvironmentVariable("PATH"))
             Answer(Function(f) f.Name = "frmAbout", read)
             Assert.True(about.ShowForm())
             Assert.Equal(New Object() {"A propos", "Produit", "4.2.17", "Suite", "2.1", "Calrevel Central", "LIC-0001", "https://support.test/",
                                        "CAL,5.0,123,2024-01-02,HF1," & CStr(#1/2/2024 3:04:05 AM#), "Jane Doe", True}, shown)
             Assert.Same(about, asked)
+            Assert.True(Threading.SpinWait.SpinUntil(Function() File.Exists(opened) AndAlso File.ReadAllLines(opened).Length = 2, 10000))
+            Assert.Equal({"https://support.test/", "http://www.supplier.example"}, File.ReadAllLines(opened))
 
             ' An application not tied to one cinema gets the guest support login; given properties replace the settings.
             about("APPID") = AppId
@@ -57,6 +66,7 @@ Public Class DialogTests
             about.ShowForm(";PROGVER=9.9")
             Assert.Equal({"9.9", "", "guest.user"}, {shown(2), shown(3), shown(5)})
         Finally
+            Environment.SetEnvironmentVariable("PATH", Environment.GetEnvironmentVariable("PATH").Replace(Path.Combine(Root, "bin") & ":", ""))
             Sql("DELETE FROM tblConfigure WHERE Configure_strName IN ('SupportUrl', 'ProductLevel')", "DELETE FROM tblProduct", "DELETE FROM tblUser")
         End Try
     End Sub

@@ -3,14 +3,14 @@ Public Class BusinessObjectTests
 
     Private ReadOnly Engine As DCEngine = NewEngine()
 
-    Private Function Group(Optional ByVal table As String = "tblUser_Group", Optional ByVal key As String = "UserGroup_strCode") As BusinessObject
+    Private Function Group(Optional ByVal table As String = "tblBoGroup", Optional ByVal key As String = "UserGroup_strCode") As BusinessObject
         Dim bo As New BusinessObject With {.PKCreateMode = BusinessObject.PrimaryKeyCreateMode.SKIPAUTOCREATE}
         bo.InitDataPack(table, key, Engine)
         Return bo
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Sql("DELETE FROM tblUser_GroupMember WHERE Member_strCode LIKE 'BO%'", "DELETE FROM tblUser_Group WHERE UserGroup_strCode LIKE 'BO%'")
+        Sql("DELETE FROM tblBoGroupMember WHERE Member_strCode LIKE 'BO%'", "DELETE FROM tblBoGroup WHERE UserGroup_strCode LIKE 'BO%'")
         Engine.Dispose()
     End Sub
 
@@ -22,7 +22,7 @@ Public Class BusinessObjectTests
         Assert.Equal(Integer.MaxValue, bo.GetFieldLen("UserGroup_intLevel"))
         Assert.Equal(9999999, bo.GetFieldLen("UserGroup_decRate"))
         Assert.Equal(-1, bo.GetFieldLen("Nope"))
-        bo.InitDataPack("tblUser_GroupMember", New List(Of String) From {"Member_strCode", "UserGroup_strCode"}, Engine)
+        bo.InitDataPack("tblBoGroupMember", New List(Of String) From {"Member_strCode", "UserGroup_strCode"}, Engine)
         Assert.Equal({"Member_strCode", "UserGroup_strCode"}, bo.PrimaryKeyFields)
         Assert.Equal(50, bo.GetFieldLen("Member_strName"))
         bo.SetTableName("tblCinema")
@@ -34,15 +34,15 @@ Public Class BusinessObjectTests
 
     <Fact>
     Public Sub D2_Loading()
-        Sql("INSERT INTO tblUser_Group (UserGroup_strCode) VALUES ('BOG')",
-            "INSERT INTO tblUser_GroupMember VALUES ('BO1', 'BOG', 'One'), ('BO2', 'BOG', 'Two')")
+        Sql("INSERT INTO tblBoGroup (UserGroup_strCode) VALUES ('BOG')",
+            "INSERT INTO tblBoGroupMember VALUES ('BO1', 'BOG', 'One'), ('BO2', 'BOG', 'Two')")
         Dim cinema As New BusinessObject With {.DBEngine = Engine}
         cinema.LoadDataForDatabaseRecord("tblCinema", "Cinema_strCode", "0001")
         Assert.Equal("LIC-0001", cinema.Pr("Cinema_strLicenceNo"))
 
         Dim keys As New List(Of String) From {"Member_strCode", "UserGroup_strCode"}
         Dim member As New BusinessObject With {.DBEngine = Engine}
-        member.LoadDataForDatabaseRecord("tblUser_GroupMember", keys, "BO1~BOG")
+        member.LoadDataForDatabaseRecord("tblBoGroupMember", keys, "BO1~BOG")
         Assert.Equal("One", member.Pr("Member_strName"))
         Assert.True(member.Load(New List(Of Object) From {"BO2", "BOG"}))
         Assert.Equal("Two", member.Pr("Member_strName"))
@@ -51,7 +51,7 @@ Public Class BusinessObjectTests
         Assert.True(member.IsEmpty)
 
         Dim list As DCList = Nothing
-        Assert.True(Engine.GetList("SELECT * FROM tblUser_GroupMember WHERE Member_strCode LIKE 'BO%' ORDER BY Member_strCode", list))
+        Assert.True(Engine.GetList("SELECT * FROM tblBoGroupMember WHERE Member_strCode LIKE 'BO%' ORDER BY Member_strCode", list))
         Assert.True(member.LoadBusinessObjectFromDCList(list))
         Assert.Equal("BO1", member.Pr("Member_strCode"))
         Assert.True(member.LoadBusinessObjectFromDCList(list, 1))
@@ -94,13 +94,13 @@ Public Class BusinessObjectTests
         bo.PrSet("UserGroup_strName", "New")
         bo.PrSet("UserGroup_decRate", 1.5)
         bo.Save(BusinessObject.SaveMode.INSERT)
-        Assert.Equal("New", Engine.GetValue("SELECT UserGroup_strName FROM tblUser_Group WHERE UserGroup_strCode = 'BOS'"))
+        Assert.Equal("New", Engine.GetValue("SELECT UserGroup_strName FROM tblBoGroup WHERE UserGroup_strCode = 'BOS'"))
 
         bo = Group()
         Assert.True(bo.Load("BOS"))
         bo.PrSet("UserGroup_strName", "Edited")
         bo.Save("E")
-        Assert.Equal("Edited", Engine.GetValue("SELECT UserGroup_strName FROM tblUser_Group WHERE UserGroup_strCode = 'BOS'"))
+        Assert.Equal("Edited", Engine.GetValue("SELECT UserGroup_strName FROM tblBoGroup WHERE UserGroup_strCode = 'BOS'"))
 
         bo = Group()
         bo.PrSet("UserGroup_strCode", "BOS")
@@ -109,13 +109,13 @@ Public Class BusinessObjectTests
         bo.PrSet("UserGroup_strCode", "BOT")
         bo.PrSet("UserGroup_intLevel", 4)
         bo.Save("AUTODETECT")
-        Assert.Equal("Edited~3~1.50", Engine.GetValue("SELECT CONCAT_WS('~', UserGroup_strName, UserGroup_intLevel, UserGroup_decRate) FROM tblUser_Group WHERE UserGroup_strCode = 'BOS'"))
-        Assert.Equal(4, Engine.GetValue("SELECT UserGroup_intLevel FROM tblUser_Group WHERE UserGroup_strCode = 'BOT'"))
+        Assert.Equal("Edited~3~1.50", Engine.GetValue("SELECT CONCAT_WS('~', UserGroup_strName, UserGroup_intLevel, UserGroup_decRate) FROM tblBoGroup WHERE UserGroup_strCode = 'BOS'"))
+        Assert.Equal(4, Engine.GetValue("SELECT UserGroup_intLevel FROM tblBoGroup WHERE UserGroup_strCode = 'BOT'"))
 
         bo.Save("D")
         bo.PrSet("UserGroup_strCode", "BOS")
         bo.Save(BusinessObject.SaveMode.DELETE)
-        Assert.Equal(0L, Engine.GetValue("SELECT COUNT(*) FROM tblUser_Group WHERE UserGroup_strCode LIKE 'BO%'"))
+        Assert.Equal(0L, Engine.GetValue("SELECT COUNT(*) FROM tblBoGroup WHERE UserGroup_strCode LIKE 'BO%'"))
     End Sub
 
     <Fact>
@@ -124,8 +124,8 @@ Public Class BusinessObjectTests
         bo.PrSet("UserGroup_strCode", "BOK")
         bo.PrSet("UserGroup_strName", "[SQL]UPPER(N'abc')")
         bo.PlaceHolderDelegates.Add("{who}", Function(b) "N'" & CStr(b.Pr("UserGroup_strCode")).ToLower & "'")
-        bo.Save("INSERT", New List(Of String) From {"INSERT INTO tblUser_GroupMember VALUES ('BOM', [PK], {who})"})
-        Assert.Equal("ABC~BOK~bok", Engine.GetValue("SELECT CONCAT_WS('~', UserGroup_strName, m.UserGroup_strCode, Member_strName) FROM tblUser_Group g JOIN tblUser_GroupMember m ON m.UserGroup_strCode = g.UserGroup_strCode"))
+        bo.Save("INSERT", New List(Of String) From {"INSERT INTO tblBoGroupMember VALUES ('BOM', [PK], {who})"})
+        Assert.Equal("ABC~BOK~bok", Engine.GetValue("SELECT CONCAT_WS('~', UserGroup_strName, m.UserGroup_strCode, Member_strName) FROM tblBoGroup g JOIN tblBoGroupMember m ON m.UserGroup_strCode = g.UserGroup_strCode"))
 
         Dim ex = Assert.Throws(Of BusinessObjectSaveException)(Sub() bo.Save("DELETE"))
         Assert.Equal((DBErrorType.FK_CONSTRAINT, True), (ex.DBErrorType, ex.DBErrorNumbers.Contains(547)))
@@ -133,9 +133,9 @@ Public Class BusinessObjectTests
 
         bo.PrSet("UserGroup_strCode", "BOL")
         ex = Assert.Throws(Of BusinessObjectSaveException)(Sub() bo.Save("A", New List(Of String) From {
-            "INSERT INTO tblUser_GroupMember VALUES ('BON', [PK], NULL)", "INSERT INTO tblUser_GroupMember VALUES ('BON', [PK], NULL)"}))
+            "INSERT INTO tblBoGroupMember VALUES ('BON', [PK], NULL)", "INSERT INTO tblBoGroupMember VALUES ('BON', [PK], NULL)"}))
         Assert.Equal(DBErrorType.DUPLICATE_KEY, ex.DBErrorType)
-        Assert.Equal(1L, Engine.GetValue("SELECT COUNT(*) FROM tblUser_Group WHERE UserGroup_strCode LIKE 'BO%'"))
+        Assert.Equal(1L, Engine.GetValue("SELECT COUNT(*) FROM tblBoGroup WHERE UserGroup_strCode LIKE 'BO%'"))
 
         bo = Group()
         bo.PrSet("UserGroup_strName", "x")

@@ -69,7 +69,7 @@ Public Class DataHelperTests
 
     <Fact>
     Public Sub D16_WebHelpService()
-        Sql("DELETE FROM tblLanguage WHERE Lang_strINIFile = 'TESTHELP.INI'", "INSERT INTO tblLanguage (Lang_strINIFile, Lang_strIETF_Tag) VALUES ('TESTHELP.INI', 'en-GB')")
+        Sql("DELETE FROM tblLanguage WHERE Lang_strINIFile = 'TESTHELP.INI'", "INSERT INTO tblLanguage (Lang_strCode, Lang_strINIFile, Lang_strIETF_Tag) VALUES ('TH', 'TESTHELP.INI', 'en-GB')")
         Try
             Using engine As DCEngine = NewEngine()
                 Dim started As ProcessStartInfo = Nothing

@@ -12,13 +12,14 @@ Friend Module TestEnv
     Friend ReadOnly Root As String = CreateRoot()
 
     Private Function CreateRoot() As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "calrevel-tests-" & Guid.NewGuid.ToString("N"))
+        ' One root a database name, made anew each run (the test host ends without ProcessExit).
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "calrevel-tests-" & If(Environment.GetEnvironmentVariable("CALREVEL_DB"), "calrevel"))
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
         Directory.CreateDirectory(Path.Combine(dir, "ConfigDB"))
         Using key As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall\ValvaRenClient")
             key.SetValue("InstallLocation", dir)
         End Using
         Config.Invoke(New Object() {"WriteConfigOverride", AppId, DbConfig, Path.Combine(dir, "ConfigDB", AppId & ".vdf")})
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() Directory.Delete(dir, True)
         Return dir
     End Function
 

@@ -68,6 +68,7 @@ Public Class DialogTests
         Finally
             Environment.SetEnvironmentVariable("PATH", Environment.GetEnvironmentVariable("PATH").Replace(Path.Combine(Root, "bin") & ":", ""))
             Sql("DELETE FROM tblConfigure WHERE Configure_strName IN ('SupportUrl', 'ProductLevel')", "DELETE FROM tblProduct", "DELETE FROM tblUser")
+            File.Delete(Path.Combine(Root, "ConfigDB", "CALREVEL.vdf"))
         End Try
     End Sub
 

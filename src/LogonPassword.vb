@@ -145,12 +145,12 @@ LocalError:
 				mobjCalrevelPwd.Algorithm = mvarCalrevelUser
 				If mobjCalrevelPwd.Generate() Then
 					If IsNumeric(password) Then
-						If Not mobjCalrevelPwd.ValidatePIN(CInt(password)) Then
-							UserState = UserState.NotValid
+						If mobjCalrevelPwd.ValidatePIN(CInt(password)) Then
+							UserState = UserState.Valid
 						End If
 					Else
-						If Not mobjCalrevelPwd.ValidatePassword(password) Then
-							UserState = UserState.NotValid
+						If mobjCalrevelPwd.ValidatePassword(password) Then
+							UserState = UserState.Valid
 						End If
 					End If
 				End If
@@ -185,11 +185,11 @@ LocalError:
 			Return UserState.Valid
 		End If
 		
+		lngDaysToExpire = m_PasswordExpiry.Subtract(Now).Days + 1
 		If Not enableUiElements Then
-			Return UserState.Valid
+			Return If(lngDaysToExpire > 0, UserState.Valid, If(mboolPINMode And Not mstrPinGenerate = "ENTER", UserState.NotValid, UserState.ChangePwd))
 		End If
 		
-		lngDaysToExpire = m_PasswordExpiry.Subtract(Now).Days + 1
 		If lngDaysToExpire > 0 Then
 			UserState = UserState.Valid
 			If m_WarningDays > 0 And lngDaysToExpire <= m_WarningDays Then

@@ -25,6 +25,7 @@ Friend Module TSqlRewriter
         s = TopN(s)
         s = IsNullFunction(s)
         s = ConvertFunction(s)
+        s = DateAddFunction(s)
         s = StrFunction(s)
         s = SubstringFromZero(s)
         s = IsNumericFunction(s, literals)
@@ -77,15 +78,22 @@ Friend Module TSqlRewriter
         Return ReplaceCall(s, "ISNULL", Function(a) "IFNULL(" & String.Join(", ", a) & ")")
     End Function
 
-    ' CONVERT(type, x [, style]) for the types sent: BIGINT and NUMERIC (SQL Server's default precision 18, scale 0).
+    ' CONVERT(type, x [, style]) for the types sent: BIGINT, NUMERIC (SQL Server's default precision 18, scale 0) and
+    ' VARCHAR (default length 30).
     Private Function ConvertFunction(s As String) As String
         Return ReplaceCall(s, "CONVERT",
                            Function(a)
                                Dim type = Regex.Replace(a(0), "\s", "").ToUpperInvariant
                                If type = "BIGINT" Then type = "SIGNED"
                                If type.StartsWith("NUMERIC") Then type = "DECIMAL" & If(type = "NUMERIC", "(18,0)", type.Substring(7))
+                               If type = "VARCHAR" Then type = "CHAR(30)"
                                Return "CAST(" & a(1) & " AS " & type & ")"
                            End Function)
+    End Function
+
+    ' DATEADD(day, n, x), the one date part sent.
+    Private Function DateAddFunction(s As String) As String
+        Return ReplaceCall(s, "DATEADD", Function(a) If(a(0).ToUpperInvariant = "DAY", "DATE_ADD(" & a(2) & ", INTERVAL (" & a(1) & ") DAY)", Nothing))
     End Function
 
     ' STR(x, length, decimals): right-aligned in length characters, all '*' when the number does not fit.

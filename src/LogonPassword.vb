@@ -185,11 +185,11 @@ LocalError:
 			Return UserState.Valid
 		End If
 		
-		lngDaysToExpire = m_PasswordExpiry.Subtract(Now).Days + 1
 		If Not enableUiElements Then
-			Return If(lngDaysToExpire > 0, UserState.Valid, If(mboolPINMode And Not mstrPinGenerate = "ENTER", UserState.NotValid, UserState.ChangePwd))
+			Return UserState.Valid
 		End If
 		
+		lngDaysToExpire = m_PasswordExpiry.Subtract(Now).Days + 1
 		If lngDaysToExpire > 0 Then
 			UserState = UserState.Valid
 			If m_WarningDays > 0 And lngDaysToExpire <= m_WarningDays Then

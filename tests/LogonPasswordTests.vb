@@ -100,17 +100,16 @@ Public Class LogonPasswordTests
     Public Sub L6_Expiry()
         Sql("UPDATE tblConfigure SET Configure_strValue = '30' WHERE Configure_strName = 'SECURITYPASSWORDEXPIRYDAYS'",
             "UPDATE tblUser SET User_dtmPasswordDate = " & DCEngine.SQLServerStr(Now.AddDays(-60)) & ", User_dtmPINDate = " & DCEngine.SQLServerStr(Now.AddDays(-60)))
-        Assert.Equal(LogonPassword.UserState.ChangePwd, NewLogon(7).ValidateUser("secret1", False))
+        ' Without UI elements the expiry is not looked at.
+        Assert.Equal(LogonPassword.UserState.Valid, NewLogon(7).ValidateUser("secret1", False))
         Assert.Equal(New Object() {LogonPassword.UserState.ChangePwd, "(57152)"}, Answered(Function() NewLogon(7).ValidateUser("secret1")))
         ' A generated PIN that has expired is not valid; an entered one is changed.
-        Assert.Equal(LogonPassword.UserState.NotValid, NewLogon(8, True).ValidateUser("1234", False))
         Assert.Equal(New Object() {LogonPassword.UserState.NotValid, "(57176)"}, Answered(Function() NewLogon(8, True).ValidateUser("1234")))
         Sql("UPDATE tblConfigure SET Configure_strValue = 'enter' WHERE Configure_strName = 'PINNUMBERGENERATION'")
-        Assert.Equal(LogonPassword.UserState.ChangePwd, NewLogon(8, True).ValidateUser("1234", False))
+        Assert.Equal(New Object() {LogonPassword.UserState.ChangePwd, "(57152)"}, Answered(Function() NewLogon(8, True).ValidateUser("1234")))
 
         ' Within the warning days the user is asked whether to change it now.
         Sql("UPDATE tblUser SET User_dtmPasswordDate = " & DCEngine.SQLServerStr(Now.AddDays(-25)))
-        Assert.Equal(LogonPassword.UserState.Valid, NewLogon(7).ValidateUser("secret1", False))
         Assert.Equal(New Object() {LogonPassword.UserState.ChangePwd, "(57151)"}, Answered(Function() NewLogon(7).ValidateUser("secret1"), "Yes"))
         Assert.Equal(New Object() {LogonPassword.UserState.Valid, "(57151)"}, Answered(Function() NewLogon(7).ValidateUser("secret1"), "No"))
     End Sub

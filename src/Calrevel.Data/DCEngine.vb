@@ -151,27 +151,22 @@ Namespace Global.Calrevel.Data
         End Class
 
         Public Function GetList(ByVal sql As String, ByRef list As DCList) As Boolean
-            ClearError()
-            Try
-                Using command As DbCommand = CreateCommand(sql)
-                    list = Fill(command)
-                End Using
-                Return True
-            Catch ex As Exception
-                SetError(ex, sql)
-                Return False
-            End Try
+            Return FillList(Function() CreateCommand(sql), sql, list)
         End Function
 
         Public Function GetList(ByVal procedureName As String, ByVal params As DCProcedureParam(), ByRef list As DCList) As Boolean
+            Return FillList(Function() CreateProcedureCommand(procedureName, params), procedureName, list)
+        End Function
+
+        Private Function FillList(ByVal createCommand As Func(Of DbCommand), ByVal text As String, ByRef list As DCList) As Boolean
             ClearError()
             Try
-                Using command As DbCommand = CreateProcedureCommand(procedureName, params)
+                Using command As DbCommand = createCommand()
                     list = Fill(command)
                 End Using
                 Return True
             Catch ex As Exception
-                SetError(ex, procedureName)
+                SetError(ex, text)
                 Return False
             End Try
         End Function
@@ -184,11 +179,7 @@ Namespace Global.Calrevel.Data
         End Function
 
         Public Function GetValue(ByVal table As String, ByVal fields As String, ByVal where As String) As Object
-            Dim sql As String = "SELECT " & fields & " FROM " & table
-            If where.Trim <> "" Then
-                sql &= If(where.Trim.StartsWith("WHERE ", StringComparison.OrdinalIgnoreCase), " ", " WHERE ") & where
-            End If
-            Return GetValue(sql)
+            Return GetValue(SelectSql(table, fields, where))
         End Function
 
         Public Function GetValueNoNull(ByVal sql As String, ByVal defaultValue As Object) As Object
@@ -197,8 +188,16 @@ Namespace Global.Calrevel.Data
         End Function
 
         Public Function GetValueNoNull(ByVal table As String, ByVal fields As String, ByVal where As String, ByVal defaultValue As Object) As Object
-            Dim value As Object = GetValue(table, fields, where)
-            Return If(value Is Nothing OrElse IsDBNull(value), defaultValue, value)
+            Return GetValueNoNull(SelectSql(table, fields, where), defaultValue)
+        End Function
+
+        ''' <summary>SELECT fields FROM table, with the where clause given bare or starting with WHERE.</summary>
+        Private Shared Function SelectSql(ByVal table As String, ByVal fields As String, ByVal where As String) As String
+            Dim sql As String = "SELECT " & fields & " FROM " & table
+            If where.Trim <> "" Then
+                sql &= If(where.Trim.StartsWith("WHERE ", StringComparison.OrdinalIgnoreCase), " ", " WHERE ") & where
+            End If
+            Return sql
         End Function
 
         Public Function OpenReader(ByVal sql As String) As IDCDataReader

@@ -5,7 +5,7 @@
 Friend Module LangFiles
 
     Friend Const Dir As String = ".\LANGTEST"
-    Private ReadOnly Written As Boolean = WriteAll()
+    Friend ReadOnly Written As Boolean = WriteAll()
 
     Private Function WriteAll() As Boolean
         Directory.CreateDirectory(Dir)

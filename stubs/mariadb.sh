@@ -1,8 +1,8 @@
 #!/bin/bash
-# Stand-in for the product's SQL Server: starts a private MariaDB on 127.0.0.1 (port CALREVEL_DB_PORT, default 3306)
-# unless it already runs, then recreates database calrevel (CALREVEL_DB) from schema.sql with user calrevel / password calrevel.
+# Stand-in for the product's SQL Server: starts a private MariaDB on 127.0.0.1:3306 (the port the VDFs' servers
+# leave to the client) unless it already runs, then recreates database calrevel (CALREVEL_DB) from schema.sql with user calrevel / password calrevel.
 set -e
-PORT=${CALREVEL_DB_PORT:-3306}
+PORT=3306
 DB=${CALREVEL_DB:-calrevel}
 DIR=/tmp/calrevel-mariadb-$PORT
 SOCK=$DIR/mysqld.sock

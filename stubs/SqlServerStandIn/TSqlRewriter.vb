@@ -11,11 +11,7 @@ Friend Module TSqlRewriter
         Dim inner As String = SpExecuteSql(sql)
         If inner IsNot Nothing Then Return Rewrite(inner, procParams)
         Dim literals As New List(Of String)
-        Dim s = Regex.Replace(sql, "'(?:[^']|'')*'",
-                              Function(m)
-                                  literals.Add(m.Value)
-                                  Return "'" & ChrW(1) & (literals.Count - 1) & "'"
-                              End Function)
+        Dim s = Regex.Replace(sql, "'(?:[^']|'')*'", Function(m) Mask(literals, m.Value))
         s = ServerName(s)
         s = DboPrefix(s)
         s = OwnDatabaseOnly(s, "COLUMNS", "TABLE_SCHEMA")
@@ -233,7 +229,12 @@ Friend Module TSqlRewriter
 
     ' A new masked literal with the text (MariaDB reads backslashes in literals as escapes).
     Private Function Literal(literals As List(Of String), text As String) As String
-        literals.Add("'" & text.Replace("\", "\\").Replace("'", "''") & "'")
+        Return Mask(literals, "'" & text.Replace("\", "\\").Replace("'", "''") & "'")
+    End Function
+
+    ' Keeps a quoted literal aside and stands a numbered mark for it in the statement.
+    Private Function Mask(literals As List(Of String), quoted As String) As String
+        literals.Add(quoted)
         Return "'" & ChrW(1) & (literals.Count - 1) & "'"
     End Function
 

@@ -26,7 +26,7 @@ Module Program
             Dim cinema As New BusinessObject
             cinema.InitDataPack("tblCinema", "Cinema_strCode", engine)
             cinema.PKCreateMode = BusinessObject.PrimaryKeyCreateMode.SKIPAUTOCREATE
-            If Not cinema.Load("0001") Then
+            If Not cinema.Load("0001") OrElse cinema.IsEmpty() Then
                 Console.WriteLine("Cinema 0001 was not found.")
                 Return 1
             End If

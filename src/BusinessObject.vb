@@ -2476,8 +2476,8 @@ Public Class BusinessObject
                     If Precision - Scale - 1 < MAX_VALID_INT64 And Precision - Scale - 1 > 0 Then
                         Long.TryParse(New String("9"c, Precision - Scale - 1), maxWholeLength)
                     End If
-                Else
-                    Long.TryParse(New String("9"c, Precision - 1), maxWholeLength)
+                ElseIf Not Long.TryParse(New String("9"c, Precision - 1), maxWholeLength) Then
+                    maxWholeLength = MAX_BIG
                 End If
                 Return maxWholeLength
 

@@ -303,12 +303,12 @@ Public Class LangSupport
 
         'Load default file if no specific user or based language is selected
         _applicationSuffix = ApplicationSuffix
-        ' Names are upper-cased. They serve both as store keys and as the values compared
+        ' Names are upper-cased, the folder is kept as given. They serve both as store keys and as the values compared
         ' below. Example: path "C:\Lang\", name "French" and suffix "App" give
-        ' "C:\LANG\FRENCH_APP.XML" and custom file "C:\LANG\FRENCH_APPC.XML".
-        strPathLangUser = UCase(m_strLangPath & m_strLangName & "_" & ApplicationSuffix)
-        strPathLangBase = UCase(m_strLangPath & m_strBaseLangName & "_" & ApplicationSuffix)
-        strPathLangEnglish = UCase(m_strLangPath & LANGNAME_ENGLISH & "_" & ApplicationSuffix)
+        ' "C:\Lang\FRENCH_APP.XML" and custom file "C:\Lang\FRENCH_APPC.XML".
+        strPathLangUser = m_strLangPath & UCase(m_strLangName & "_" & ApplicationSuffix)
+        strPathLangBase = m_strLangPath & UCase(m_strBaseLangName & "_" & ApplicationSuffix)
+        strPathLangEnglish = m_strLangPath & UCase(LANGNAME_ENGLISH & "_" & ApplicationSuffix)
 
         m_strUserCustomFileName = strPathLangUser & "C.XML"
         m_strUserFileName = strPathLangUser & ".XML"
@@ -1426,7 +1426,7 @@ Public Class LangSupport
         ' with the user, base and English chain below.
         If Not String.IsNullOrEmpty(LangName) Then
             ' starting with version 16.00.08 language file simply named "English_VISTAP.XML" etc are no longer used 
-            qualifiedFilename = UCase(m_strLangPath & LangName & "_" & _applicationSuffix) & ".XML"
+            qualifiedFilename = m_strLangPath & UCase(LangName & "_" & _applicationSuffix) & ".XML"
             suppliedDict = GetLangDictionaryFromStore(qualifiedFilename)
             If Not suppliedDict Is Nothing Then
                 implietDict = suppliedDict.Language
@@ -1594,7 +1594,7 @@ Public Class LangSupport
             GetLangDictionaryFromStore = LangDictionaryStore.DictionaryStore(FileName)
         Else
             ' The store is keyed by the exact file-name string, which SelectLanguage builds
-            ' upper-cased with the full path. A name already present is returned without
+            ' from the full path and the upper-cased name. A name already present is returned without
             ' rereading the file.
             Return Nothing
         End If

@@ -89,8 +89,7 @@ Public Class XMLWriter
         For i = LBound(SQLArray, 2) To UBound(SQLArray, 2)
 
             'open Recordset
-            oRS.OpenResultSet(SQLArray(1, i))
-            If Err.Number <> 0 Then
+            If Not oRS.OpenResultSet(SQLArray(1, i)) Or Err.Number <> 0 Then
                 SerializeSQL = visXMLWriterError.visXWErrDBExecute
                 XMLFileName = ""
                 OutcomeMessage = "Error Opening Recordset " & i & " SQL=: " & SQLArray(1, i)

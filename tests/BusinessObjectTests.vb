@@ -29,6 +29,7 @@ Public Class BusinessObjectTests
         Assert.True(bo.TableColumnInfo.ContainsKey("Cinema_strBranchNo"))
         Assert.Equal(9, BusinessObject.GetMaxWholeValue("DECIMAL", 1, 0))
         Assert.Equal(9999, BusinessObject.GetMaxWholeValue("numeric", 5, 0))
+        Assert.Equal(Long.MaxValue, BusinessObject.GetMaxWholeValue("float", 53, 0))
         Assert.Equal(214748, BusinessObject.GetMaxWholeValue("smallmoney", 0, 0))
     End Sub
 

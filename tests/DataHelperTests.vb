@@ -64,6 +64,10 @@ Public Class DataHelperTests
             file = Path.Combine(Root, "missing", "data.xml")
             Assert.Equal(XMLWriter.visXMLWriterError.visXWErrFile, writer.SerializeSQL(queries, engine, file, message))
             Assert.Equal("|Error Persisting XML to File: " & Path.Combine(Root, "missing", "data.xml"), file & "|" & message)
+            queries(1, 1) = "SELECT Cinema_strCode FROM tblNoSuchTable"
+            file = Path.Combine(Root, "data.xml")
+            Assert.Equal(XMLWriter.visXMLWriterError.visXWErrDBExecute, writer.SerializeSQL(queries, engine, file, message))
+            Assert.Equal("|Error Opening Recordset 1 SQL=: SELECT Cinema_strCode FROM tblNoSuchTable", file & "|" & message)
         End Using
     End Sub
 

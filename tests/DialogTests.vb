@@ -26,7 +26,6 @@ Public Class DialogTests
             "INSERT INTO tblProduct VALUES ('CAL', '5.0', '123', '2024-01-02', 'HF1', '2024-01-02 03:04:05')",
             "INSERT INTO tblUser (User_intUserNo, User_strUserId, User_strFirstName, User_strLastName) VALUES (5, 'jdoe', 'Jane', 'Doe')")
         Try
-            Dim unused As Boolean = Written
             Dim settings As New AppSettings
             For Each setting In {"APPPACKAGEPROPERTIES=,PACKAGENAME=Suite,PACKAGEVER=2.1", "APPMAJOR=4", "APPMINOR=2", "APPREVISION=17", "USER=5", "LANGNAME=Canadian", "LANGPATH=" & Dir}
                 settings.Write(setting.Split("="c)(0), setting.Substring(setting.IndexOf("="c) + 1))

@@ -1,11 +1,11 @@
 ''' <summary>
-''' Language files as LangSupport reads them, in a folder relative to the working directory with
-''' upper-case names, since LangSupport upper-cases its paths (".\" for Mono's backslash mapping).
+''' Language files as LangSupport reads them, with upper-case names (LangSupport upper-cases the
+''' name, not the folder) in a lower-case folder under the test root.
 ''' </summary>
 Friend Module LangFiles
 
-    Friend Const Dir As String = ".\LANGTEST"
-    Friend ReadOnly Written As Boolean = WriteAll()
+    Friend ReadOnly Dir As String = Path.Combine(Root, "lang")
+    Private ReadOnly Written As Boolean = WriteAll()
 
     Private Function WriteAll() As Boolean
         Directory.CreateDirectory(Dir)
@@ -18,6 +18,7 @@ Friend Module LangFiles
         Write("CANADIAN_APP", "fr-CA", "Text|1|Allo")
         Write("CANADIAN_APPC", "fr-CA", "Text|1|Salut", "Text|8|user custom")
         Write("CANADIAN_C", "fr-CA", "CalrevelAbout|1|A propos", "CalrevelAbout|80|Produit")
+        Write("INTENG_C", "en", "Message|20000|Logon")
         Return True
     End Function
 
@@ -34,9 +35,8 @@ Friend Module LangFiles
         File.WriteAllText(Path.Combine(Dir, name & ".XML"), xml.Append("</LANGUAGE>").ToString())
     End Sub
 
-    Friend Function NewLang(ByVal langName As String, ByVal baseLangName As String, Optional ByVal suffix As String = "APP", Optional ByVal langPath As String = Dir) As LangSupport
-        Dim unused As Boolean = Written
-        Dim lang As New LangSupport With {.LangPath = langPath, .BaseLangName = baseLangName, .LangName = langName}
+    Friend Function NewLang(ByVal langName As String, ByVal baseLangName As String, Optional ByVal suffix As String = "APP", Optional ByVal langPath As String = Nothing) As LangSupport
+        Dim lang As New LangSupport With {.LangPath = If(langPath, Dir), .BaseLangName = baseLangName, .LangName = langName}
         lang.SelectLanguage(suffix)
         Return lang
     End Function

@@ -55,7 +55,7 @@ Public Class LogonPasswordTests
                End Sub)
         Assert.True(logon.InvokeChangePassword(Nothing))
         Assert.Equal(New Object() {"7", True, "*"c}, shown)
-        Assert.Equal(New Object() {"(57154)", "(57155)"}, titles)
+        Assert.Equal(New Object() {"Logon(57154)", "Logon(57155)"}, titles)
         Dim list As DCList = Nothing
         Assert.True(engine.GetList("SELECT User_strPassword, User_strEncrypted, User_dtmPasswordDate FROM tblUser WHERE User_intUserNo = 7", list))
         Dim saved As DataRow = list.DataTable.Rows(0)
@@ -92,7 +92,7 @@ Public Class LogonPasswordTests
         Dim logon As LogonPassword = NewLogon(7)
         Assert.Equal(LogonPassword.UserState.NotValid, logon.ValidateUser("x", False))
         Assert.Equal(LogonPassword.UserState.NotValid, logon.ValidateUser("x"))
-        Assert.Equal(New Object() {LogonPassword.UserState.NotValid, "(57153)"}, Answered(Function() logon.ValidateUser("x")))
+        Assert.Equal(New Object() {LogonPassword.UserState.NotValid, "Logon(57153)"}, Answered(Function() logon.ValidateUser("x")))
         Assert.Equal("N", engine.GetValue("SELECT User_strEnabled FROM tblUser WHERE User_intUserNo = 7"))
     End Sub
 
@@ -102,23 +102,23 @@ Public Class LogonPasswordTests
             "UPDATE tblUser SET User_dtmPasswordDate = " & DCEngine.SQLServerStr(Now.AddDays(-60)) & ", User_dtmPINDate = " & DCEngine.SQLServerStr(Now.AddDays(-60)))
         ' Without UI elements the expiry is not looked at.
         Assert.Equal(LogonPassword.UserState.Valid, NewLogon(7).ValidateUser("secret1", False))
-        Assert.Equal(New Object() {LogonPassword.UserState.ChangePwd, "(57152)"}, Answered(Function() NewLogon(7).ValidateUser("secret1")))
+        Assert.Equal(New Object() {LogonPassword.UserState.ChangePwd, "Logon(57152)"}, Answered(Function() NewLogon(7).ValidateUser("secret1")))
         ' A generated PIN that has expired is not valid; an entered one is changed.
-        Assert.Equal(New Object() {LogonPassword.UserState.NotValid, "(57176)"}, Answered(Function() NewLogon(8, True).ValidateUser("1234")))
+        Assert.Equal(New Object() {LogonPassword.UserState.NotValid, "Logon(57176)"}, Answered(Function() NewLogon(8, True).ValidateUser("1234")))
         Sql("UPDATE tblConfigure SET Configure_strValue = 'enter' WHERE Configure_strName = 'PINNUMBERGENERATION'")
-        Assert.Equal(New Object() {LogonPassword.UserState.ChangePwd, "(57152)"}, Answered(Function() NewLogon(8, True).ValidateUser("1234")))
+        Assert.Equal(New Object() {LogonPassword.UserState.ChangePwd, "Logon(57152)"}, Answered(Function() NewLogon(8, True).ValidateUser("1234")))
 
         ' Within the warning days the user is asked whether to change it now.
         Sql("UPDATE tblUser SET User_dtmPasswordDate = " & DCEngine.SQLServerStr(Now.AddDays(-25)))
-        Assert.Equal(New Object() {LogonPassword.UserState.ChangePwd, "(57151)"}, Answered(Function() NewLogon(7).ValidateUser("secret1"), "Yes"))
-        Assert.Equal(New Object() {LogonPassword.UserState.Valid, "(57151)"}, Answered(Function() NewLogon(7).ValidateUser("secret1"), "No"))
+        Assert.Equal(New Object() {LogonPassword.UserState.ChangePwd, "Logon(57151)"}, Answered(Function() NewLogon(7).ValidateUser("secret1"), "Yes"))
+        Assert.Equal(New Object() {LogonPassword.UserState.Valid, "Logon(57151)"}, Answered(Function() NewLogon(7).ValidateUser("secret1"), "No"))
     End Sub
 
     <Fact>
     Public Sub L6_Rules()
         Dim logon As LogonPassword = NewLogon(7)
         For Each failing In {"ab1|57060", "1234567a|57061", "abcdefg|57062"}
-            Assert.Equal(New Object() {False, "(" & failing.Split("|"c)(1) & ")"}, Answered(Function() logon.ValidatePassword(failing.Split("|"c)(0))))
+            Assert.Equal(New Object() {False, "Logon(" & failing.Split("|"c)(1) & ")"}, Answered(Function() logon.ValidatePassword(failing.Split("|"c)(0))))
         Next
         Dim password As String = "abc123"
         Assert.True(logon.ValidatePassword(password, True))
@@ -128,7 +128,7 @@ Public Class LogonPasswordTests
         Dim pins As LogonPassword = NewLogon(8, True)
         Assert.True(pins.ValidatePIN("4321"))
         For Each failing In {"123", "12a4"}
-            Assert.Equal(New Object() {False, "(57066)"}, Answered(Function() pins.ValidatePIN(failing)))
+            Assert.Equal(New Object() {False, "Logon(57066)"}, Answered(Function() pins.ValidatePIN(failing)))
         Next
 
         Dim data As Object = "Pa55"

@@ -280,7 +280,7 @@ Public Class BusinessObject
 
         For Each currentCode As String In CodeString.Split("|"c)
             If Not String.IsNullOrEmpty(currentCode) Then
-                currentPkCodes.Add(currentCode, currentCode)
+                currentPkCodes(currentCode) = currentCode
             End If
         Next
 
@@ -766,7 +766,7 @@ Public Class BusinessObject
 
             For Each strPK As String In m_PrimaryKeyFields
 
-                If Not (Pr(strPK).ToString = "") Then
+                If Not (Pr(strPK)?.ToString = "") Then
                     Return True
                 End If
 
@@ -915,8 +915,8 @@ Public Class BusinessObject
         ' copy the datatable row given by the index
         DataTable.ImportRow(objDCList.DataTable.Rows(index))
 
-        ' Sets the current row to the first row
-        Me.m_intCurrentRow = System.Math.Min(0, DataTable.Rows.Count - 1)
+        ' Sets the current row to the row just copied (the last one of a child's kept table)
+        Me.m_intCurrentRow = DataTable.Rows.Count - 1
 
         If Not m_dictPrSetFields.ContainsKey(Me.m_intCurrentRow) Then
             m_dictPrSetFields.Add(Me.m_intCurrentRow, Me.GetFieldDelimiter)
@@ -1581,7 +1581,7 @@ Public Class BusinessObject
                     ' Prefix the key with the Branch Code
                     strBranchCode = GetEffectiveBranchCode()
                     PKLen -= strBranchCode.Length
-                    If PKWidth < 3 Then Throw New ApplicationException("A new unique key could not be auto generated for this record. The Branch Code length would not allow sufficient space for a unique numeric identifier to be generated.")
+                    If PKWidth < 3 OrElse PKLen < 1 Then Throw New ApplicationException("A new unique key could not be auto generated for this record. The Branch Code length would not allow sufficient space for a unique numeric identifier to be generated.")
 
                     strSQLSelect = " REPLACE(STR(ISNULL(MAX(CONVERT(BIGINT, SUBSTRING(" & CodeField & ", " & strBranchCode.Length + 1 & ", " & PKLen & "))),0)+1, " & PKLen & ", 0),' ', '0') as NewPK "
                     objResult = DBEngine.GetValue(TableName, strSQLSelect, "SUBSTRING(" & CodeField & ", 0, " & strBranchCode.Length + 1 & ") = " & SQLServerStrLocal(strBranchCode, False))
@@ -2076,8 +2076,9 @@ Public Class BusinessObject
                     Else
                         ' If in a PK Identity Autocreate Mode then check if Insert Mode
                         If boolFirstExec AndAlso PKCreateMode = PrimaryKeyCreateMode.SQLIDENTITY AndAlso IsInsertMode(SaveMode) Then
-                            ' save the PK for the record inserted in the database
-                            LastIdentityPK = CNull(DBEngine.GetValue("SELECT SCOPE_IDENTITY() as LastId"), -1)
+                            ' save the PK for the record inserted in the database (a new batch is a new scope,
+                            ' so the session's last identity is read)
+                            LastIdentityPK = CNull(DBEngine.GetValue("SELECT @@IDENTITY as LastId"), -1)
                         End If
                     End If
 
@@ -2098,9 +2099,9 @@ Public Class BusinessObject
                             Dim spParamName As String = GetSPParamName(PrimaryKeyFields(0), pSqlExec.SPParamMap)
                             LastIdentityPK = CNull(FindParamValue(spParamName, paramList), -1)
 
-                            ' if the procedure did not return the value, query it
+                            ' if the procedure did not return the value, query this session's last identity
                             If LastIdentityPK <= 0 Then
-                                LastIdentityPK = CNull(DBEngine.GetValue("SELECT IDENT_CURRENT('" & m_strTableName & "') as LastId"), -1)
+                                LastIdentityPK = CNull(DBEngine.GetValue("SELECT @@IDENTITY as LastId"), -1)
                             End If
                         End If
                     End If
@@ -2661,7 +2662,7 @@ Public Class BusinessObject
         If m_PKCreateMode = PrimaryKeyCreateMode.SQLIDENTITY _
                 AndAlso m_PrimaryKeyFields.Count = 1 Then
             ' save the PK for the record inserted in the database
-            m_intLastIdPK = CNull(DBEngine.GetValue("SELECT IDENT_CURRENT('" & m_strTableName & "') as LastId"), -1)
+            m_intLastIdPK = CNull(DBEngine.GetValue("SELECT @@IDENTITY as LastId"), -1)
 
         End If
 

@@ -95,7 +95,10 @@ Public Class BusinessObjectCollection
             Return m_colDataObjects(index)
         End Get
         Set(ByVal Value As Object)
+            Dim obj As BusinessObject = m_colDataObjects(index)
             m_colDataObjects(index) = CType(Value, BusinessObject)
+            OnItemRemoved(obj)
+            OnItemAdded(CType(Value, BusinessObject))
         End Set
     End Property
     ''' <summary>

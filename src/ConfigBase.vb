@@ -317,12 +317,13 @@ Friend Class ConfigBase
         End Try
 
 
-        ' A trailing separator is added only when the folder exists.
+        ' The folder is returned, with a trailing separator, only when it exists; else "" lets the caller probe.
         If String.IsNullOrEmpty(calrevelInstallPath) = False Then
             Try
                 If System.IO.Directory.Exists(calrevelInstallPath) Then
                     Return IOUtils.AppendFolderSeparator(calrevelInstallPath)
                 End If
+                calrevelInstallPath = ""
 
             Catch
                 calrevelInstallPath = ""
@@ -1148,7 +1149,7 @@ localRead:
             Try
                 logFile = IOUtils.OpenStreamWriter(logFileName, errorIn)
                 If logFile Is Nothing Then
-                    LogMessageToEventLog(appName, message, CType(messageArray, String()), errorIn)
+                    LogMessageToEventLog(appName, message, ConvertMessageArray(CType(messageArray, Object())), errorIn)
                     Return False
                 Else
                     ' The millisecond count is appended to the format as literal digits after the
@@ -1174,7 +1175,7 @@ localRead:
                     Return True
                 End If
             Catch e0 As Exception
-                LogMessageToEventLog(appName, message, CType(messageArray, String()), e0.Message)
+                LogMessageToEventLog(appName, message, ConvertMessageArray(CType(messageArray, Object())), e0.Message)
                 Return False
             End Try
         Finally
@@ -1254,7 +1255,7 @@ localRead:
 
     Private Sub LogMessageToEventLog(ByVal appName As String, ByVal message As String, ByVal messageArray() As String, Optional ByVal headerMessage As String = "")
 
-        Dim eventLog As System.Diagnostics.EventLog
+        Dim eventLog As System.Diagnostics.EventLog = Nothing
         Dim count As Integer
         ' Entries go to the Application log under source "Calrevel Log". Any failure, including a
         ' source that cannot be created, is swallowed.
@@ -1292,6 +1293,8 @@ localRead:
         Catch ex As Exception
             'could not write log to the event log
             'Note that log file failure is not consider a critical error since it is used to help diagnose logic errors.
+        Finally
+            If eventLog IsNot Nothing Then eventLog.Dispose()
         End Try
 
     End Sub

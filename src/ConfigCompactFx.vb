@@ -247,8 +247,10 @@ Friend Class ConfigCompactFx
 
                             Dim loop1 As Integer
                             For loop1 = 1 To settingArray.Length - 1
-                                ' Avoiding starting tokens.
-                                If originalLine = settingArray(loop1).TrimEnd Then
+                                ' Avoiding starting tokens. An indented line matches too, and the
+                                ' position moves past its indent.
+                                If originalLine = settingArray(loop1).Trim Then
+                                    settingStart += settingArray(loop1).Length - settingArray(loop1).TrimStart.Length
                                     Exit For
                                 End If
 
@@ -260,7 +262,7 @@ Friend Class ConfigCompactFx
                             ' to a later copy of the section; the search restarts from that copy.
                             If nextSectionStart <> -1 AndAlso settingStart > nextSectionStart Then
                                 sectionStart = iniContent.IndexOf(originalSection, sectionStart + originalSection.Length, StringComparison.OrdinalIgnoreCase)
-                                settingStart = iniContent.IndexOf(originalLine, sectionStart, StringComparison.OrdinalIgnoreCase)
+                                settingStart = sectionStart
                             Else
                                 Exit Do
                             End If

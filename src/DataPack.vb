@@ -167,7 +167,7 @@ Public Class DataPack
             ' single item.
             While (PKCode.Contains(Me.GetFieldDelimiter))
                 lstPKValues.Add(Left(PKCode, InStr(PKCode, Me.GetFieldDelimiter) - 1))
-                PKCode = Mid(PKCode, InStr(PKCode, Me.GetFieldDelimiter) + 1)
+                PKCode = Mid(PKCode, InStr(PKCode, Me.GetFieldDelimiter) + Len(Me.GetFieldDelimiter))
             End While
             lstPKValues.Add(PKCode)
         End If
@@ -589,6 +589,7 @@ Public Class DataPack
             If (timeOffset.HasValue) Then
                 _auditDatetimeStamp = _auditDatetimeStamp.Add(CType(timeOffset, TimeSpan))
             End If
+            Return True
         End Function
 
         Public Function Add(ByVal dbAction As String, _

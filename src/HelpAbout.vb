@@ -98,6 +98,7 @@ Public Class HelpAbout
         ' object.
         RemoveHandler mfAbout.AboutShowProductInfo, AddressOf HandleShowProductInfo
 
+        mfAbout.Dispose()
         mfAbout = Nothing
 
         ShowForm = True

@@ -170,6 +170,7 @@ Public Class LangSupport
         Set(ByVal Value As String)
             If m_strBaseLangName <> Value Then
                 m_strBaseLangName = Value
+                m_blnLoadNewLang = True
             End If
         End Set
     End Property
@@ -287,9 +288,7 @@ Public Class LangSupport
     ''' <remarks></remarks>
     Public Sub SelectLanguage(ByVal ApplicationSuffix As String)
 
-        ' Runs only after LangName has changed. The flag starts False, and setting
-        ' BaseLangName alone never sets it, so a new base language takes effect only together
-        ' with a new LangName.
+        ' Runs only after LangName or BaseLangName has changed. The flag starts False.
         If m_blnLoadNewLang = False Then
             Exit Sub
         End If
@@ -939,20 +938,23 @@ Public Class LangSupport
         readerLang.WhitespaceHandling = WhitespaceHandling.None
         readerLang.ReadToFollowing("FORM")
         ' The loop body runs before any test, so the file must contain at least one FORM, and
-        ' every FORM must carry NAME.
-        Do
-            ' Build the TEXT section entries dictionary
-            If readerLang.GetAttribute("NAME").ToLower() = section.ToLower() Then
-                ' populate the dictionary
-                readerLang.ReadToDescendant("CONTROL")
-                Do
-                    ' CODE values in the matching section must be numeric and unique, or this
-                    ' throws. "00042" and "42" become the same key 42.
-                    dictLang.Add(CInt(readerLang.GetAttribute("CODE")), readerLang.GetAttribute("VALUE"))
-                Loop While readerLang.ReadToNextSibling("CONTROL")
-            End If
-        Loop While readerLang.ReadToNextSibling("FORM")
-        readerLang.Close()
+        ' every FORM must carry NAME. The file is closed however the reading ends.
+        Try
+            Do
+                ' Build the TEXT section entries dictionary
+                If readerLang.GetAttribute("NAME").ToLower() = section.ToLower() Then
+                    ' populate the dictionary
+                    readerLang.ReadToDescendant("CONTROL")
+                    Do
+                        ' CODE values in the matching section must be numeric and unique, or this
+                        ' throws. "00042" and "42" become the same key 42.
+                        dictLang.Add(CInt(readerLang.GetAttribute("CODE")), readerLang.GetAttribute("VALUE"))
+                    Loop While readerLang.ReadToNextSibling("CONTROL")
+                End If
+            Loop While readerLang.ReadToNextSibling("FORM")
+        Finally
+            readerLang.Close()
+        End Try
 
         Dim keyList As New List(Of Integer)(dictLang.Keys)
         For Each key As String In keyList
@@ -1188,7 +1190,8 @@ Public Class LangSupport
 
         Dim AMsgText = MsgText
         If Not IsNothing(MsgFieldsArray) AndAlso IsArray(MsgFieldsArray) Then
-            ' fix percentage escape character if any
+            ' fix percentage escape character if any (in a copy: the caller's array keeps its values)
+            MsgFieldsArray = MsgFieldsArray.Clone()
             If IsArrayInitialized(MsgFieldsArray) Then
                 For i = LBound(MsgFieldsArray) To UBound(MsgFieldsArray)
                     ' Percent signs inside field values are masked before the scan. After each
@@ -1721,6 +1724,7 @@ Public Class LangSupport
 
         End If
 
+        Dim readerLang As XmlTextReader = Nothing
         Try
 
             Dim section As String
@@ -1731,7 +1735,7 @@ Public Class LangSupport
 
 
             ' Read the XML doc from the language file
-            Dim readerLang As New XmlTextReader(XmlFilePath)
+            readerLang = New XmlTextReader(XmlFilePath)
             ' With no resolver, DTDs and external entities referenced by the file are not
             ' fetched.
             readerLang.XmlResolver = Nothing
@@ -1784,6 +1788,8 @@ Public Class LangSupport
             Return True
 
         Catch
+            ' A file that fails to read is closed too.
+            If readerLang IsNot Nothing Then readerLang.Close()
             Return False
 
         End Try

@@ -144,8 +144,9 @@ LocalError:
 			If mvarCalrevelUser <> "" Then
 				mobjCalrevelPwd.Algorithm = mvarCalrevelUser
 				If mobjCalrevelPwd.Generate() Then
-					If IsNumeric(password) Then
-						If mobjCalrevelPwd.ValidatePIN(CInt(password)) Then
+					Dim pin As Integer
+					If Integer.TryParse(password, pin) Then
+						If mobjCalrevelPwd.ValidatePIN(pin) Then
 							UserState = UserState.Valid
 						End If
 					Else
@@ -176,6 +177,8 @@ LocalError:
 				End If
 			End If
 		End If
+		' A successful logon starts the count of failed attempts again.
+		m_AccessAttempts = 0
 		
 		'------------------------------------------------------------------
 		'Password or pin number has been successfully validated, so
@@ -364,6 +367,8 @@ ErrLabel:
 				mstrUser_strLastName = mDCEng.ResultsValueNoNull("User_strLastName")
 				mstrUserId = mDCEng.ResultsValueNoNull("User_strUserId")
 				m_Password = mDCEng.ResultsValueNoNull("UserPassword")
+				' A PIN is stored as a number: its leading zeros come back to the PIN's length.
+				If mboolPINMode AndAlso IsNumeric(m_Password) Then m_Password = m_Password.PadLeft(mintMinLength, "0"c)
 				mstrEncrypted = mDCEng.ResultsValueNoNull("User_strEncrypted")
 				If mintExpiryDays = 0 Then
 					m_PasswordExpiry = m_NullDate
@@ -380,11 +385,11 @@ ErrLabel:
 			mDCEng.ResultsClear()
 		End If
 		
+ErrLabel: 
 		If Not GetUser Then
 			mobjMadLanguage.DispLangMsg(57162, MsgBoxStyle.Critical, 20000, Nothing)
 		End If
 		Exit Function
-ErrLabel: 
 	End Function
 	
 	Private Function SavePassword() As Boolean
@@ -504,7 +509,7 @@ ErrLabel:
 			
 			If Validate Then
 				If mboolPINMode Then
-					Validate = CShort(.txtNewPassword.Text) = CShort(.txtConfirmPassword.Text)
+					Validate = IsNumeric(.txtNewPassword.Text) AndAlso IsNumeric(.txtConfirmPassword.Text) AndAlso CShort(.txtNewPassword.Text) = CShort(.txtConfirmPassword.Text)
 				Else
 					Validate = (.txtNewPassword.Text = .txtConfirmPassword.Text)
 				End If

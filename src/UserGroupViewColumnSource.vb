@@ -105,8 +105,7 @@ Public Class UserGroupViewColumnSource
                         langString = langSection.GetLangSectionText("tblViewColumn", temp)
                     End If
 
-                    ' Unlike the view defaults, LangCode is not set here, so it stays 0.
-                    fieldList.Add(New UserGroupViewColumnInfo With {.FieldName = fieldName, .FormName = cabinetName, .IsRestricted = True, .LangString = langString})
+                    fieldList.Add(New UserGroupViewColumnInfo With {.FieldName = fieldName, .FormName = cabinetName, .IsRestricted = True, .LangString = langString, .LangCode = temp})
                 End If
             End While
 

@@ -14,7 +14,13 @@ Public Class WaitDialog
             If _showCount > 1 Then Return
             If _timer Is Nothing Then
                 _timer = New System.Timers.Timer()
-                AddHandler _timer.Elapsed, Sub(sender As Object, e As System.Timers.ElapsedEventArgs) Hide()
+                ' The timeout closes the dialog however many Show calls are still open.
+                AddHandler _timer.Elapsed, Sub(sender As Object, e As System.Timers.ElapsedEventArgs)
+                                               SyncLock _lock
+                                                   _showCount = Math.Min(_showCount, 1)
+                                               End SyncLock
+                                               Hide()
+                                           End Sub
             Else
                 _timer.Stop()
             End If
@@ -43,12 +49,14 @@ Public Class WaitDialog
                         _waitDialog = Nothing
                     End If
                 Catch ex As Exception
+                    _waitDialog = Nothing
                 End Try
             End If
         End SyncLock
     End Sub
 
     Private Sub ShowWaitDialog(message As Object)
+        Dim dialog As Form
         SyncLock _lock
             If _waitDialog IsNot Nothing Then Return
             If _showCount <= 0 Then Return
@@ -97,9 +105,14 @@ Public Class WaitDialog
             logo.Left = 290
             logo.Top = 18
             _waitDialog.Controls.Add(logo)
+
+            ' Hide may run before the dialog shows: the dialog then closes as soon as it is shown.
+            dialog = _waitDialog
+            AddHandler dialog.Shown, Sub() If _waitDialog IsNot dialog Then dialog.Close()
         End SyncLock
         Try
-            _waitDialog.ShowDialog()
+            dialog.ShowDialog()
+            dialog.Dispose()
         Catch ex As Exception
             'don't do anything
         End Try

@@ -143,6 +143,7 @@ CleanUp:
         Exit Function
 
 ErrorTrap:
+        If oRS IsNot Nothing Then oRS.ResultsClear()
         SerializeSQL = visXMLWriterError.visXWErrUnkown
         OutcomeMessage = "SystemError: " & Err.Number & "ErrorDesc: " & Err.Description
         Resume CleanUp

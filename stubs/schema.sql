@@ -125,7 +125,7 @@ BEGIN
   SET RETURN_VALUE = IF(ROW_COUNT() = 0, 2, 0);
 END;;
 
--- An insert procedure that does not hand back the new identity value (BusinessObject then asks IDENT_CURRENT).
+-- An insert procedure that does not hand back the new identity value (BusinessObject then asks @@IDENTITY).
 CREATE PROCEDURE spBoIdentAdd(IN BoIdent_strName varchar(20))
 BEGIN
   INSERT INTO tblBoIdent (BoIdent_strName) VALUES (BoIdent_strName);

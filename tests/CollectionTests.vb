@@ -73,6 +73,12 @@ Public Class CollectionTests
             Assert.Same(loaded(1), loaded.GetBusinessObjectByPK("A2"))
             Assert.Null(loaded.GetBusinessObjectByPK("A9"))
             Assert.Equal("Item_strCode,Item_strName,Item_strActive,Item_intQty", String.Join(",", loaded.DataTable.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)))
+            ' An item loaded again by index reads the row loaded.
+            Dim list As DCList = Nothing
+            Assert.True(engine.GetList("SELECT * FROM tblCollItem ORDER BY Item_strCode", list))
+            Assert.True(loaded(0).LoadBusinessObjectFromDCList(list, 1))
+            Assert.Equal("A2", loaded(0).Pr("Item_strCode"))
+            Assert.True(loaded(0).LoadBusinessObjectFromDCList(list, 0))
 
             loaded.OverrideDelimiterChar = "|"
             loaded.PKPadding = False
@@ -115,8 +121,11 @@ Public Class CollectionTests
             Assert.Null(b.Parent)
             list.Add(a)
             Assert.Equal(1, list.Add(b))
+            Dim c As New BusinessObject
+            list(1) = c
+            Assert.True(b.Parent Is Nothing AndAlso c.Parent Is list)
             list.Clear()
-            Assert.True(list.Count = 0 AndAlso a.Parent Is Nothing AndAlso b.Parent Is Nothing)
+            Assert.True(list.Count = 0 AndAlso a.Parent Is Nothing AndAlso c.Parent Is Nothing)
         End Using
     End Sub
 

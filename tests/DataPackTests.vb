@@ -185,9 +185,10 @@ Public Class DataPackTests
             Assert.True(logs.SaveData())
             Dim id As Integer = CInt(engine.GetValue("SELECT Log_intId FROM tblCollLog WHERE Log_strText = 'identity'"))
             Assert.Equal(id, logs.LastIdentityPK)
+            ' Another session's insert does not change this session's identity.
             Sql(Log("'other'"))
             Assert.True(logs.WriteData())
-            Assert.Equal(id + 1, logs.LastIdentityPK)
+            Assert.Equal(id, logs.LastIdentityPK)
         End Using
     End Sub
 

@@ -1,7 +1,8 @@
-''' <summary>Answers a dialog from a timer of the calling thread, which runs inside the dialog's message loop.</summary>
+''' <summary>Answers a dialog from a timer of the calling thread, which runs inside the dialog's message loop; the
+''' timer is given back, to be disposed when no dialog is to come.</summary>
 Friend Module Dialogs
 
-    Friend Sub Answer(ByVal match As Func(Of Form, Boolean), ByVal act As Action(Of Form))
+    Friend Function Answer(ByVal match As Func(Of Form, Boolean), ByVal act As Action(Of Form)) As Timer
         Dim timer As New Timer With {.Interval = 100}
         Dim ticks As Integer
         AddHandler timer.Tick, Sub()
@@ -13,7 +14,8 @@ Friend Module Dialogs
                                    If found IsNot Nothing Then act(found) Else Array.ForEach(forms, Sub(f) f.Close())
                                End Sub
         timer.Start()
-    End Sub
+        Return timer
+    End Function
 
 End Module
 

@@ -71,6 +71,25 @@ Public Class LogonPasswordTests
     Public Sub L6_PinsAndCalrevelUsers()
         Assert.Equal({LogonPassword.UserState.Valid, LogonPassword.UserState.NotValid}, {NewLogon(8, True).ValidateUser("1234"), NewLogon(8, True).ValidateUser("1243")})
 
+        ' A new PIN that is not a number is refused with a message, and the boxes are cleared.
+        Dim shown As Object() = Nothing
+        Answer(Function(f) f.Name = "frmPassword",
+               Sub(f)
+                   For Each entry In {"txtOldPassword|1234", "txtNewPassword|abcd", "txtConfirmPassword|abcd"}
+                       f.Controls(entry.Split("|"c)(0)).Text = entry.Split("|"c)(1)
+                   Next
+                   shown = {Answered(Function()
+                                         CType(f.Controls("cmdOK"), Button).PerformClick()
+                                         Return True
+                                     End Function)(1), f.Controls("txtNewPassword").Text}
+                   CType(f.Controls("cmdCancel"), Button).PerformClick()
+               End Sub)
+        Assert.False(NewLogon(8, True).InvokeChangePassword(Nothing))
+        Assert.Equal(New Object() {"Logon(57155)", ""}, shown)
+        ' A PIN with a leading zero is stored as a number and still logs on.
+        Sql("UPDATE tblUser SET User_intPIN = 123 WHERE User_intUserNo = 8")
+        Assert.Equal(LogonPassword.UserState.Valid, NewLogon(8, True).ValidateUser("0123"))
+
         ' A Calrevel user also logs on with the password or PIN generated for the time given.
         Dim lcAll As String = Environment.GetEnvironmentVariable("LC_ALL")
         Environment.SetEnvironmentVariable("LC_ALL", "en_GB.UTF-8")
@@ -92,6 +111,13 @@ Public Class LogonPasswordTests
         Dim logon As LogonPassword = NewLogon(7)
         Assert.Equal(LogonPassword.UserState.NotValid, logon.ValidateUser("x", False))
         Assert.Equal(LogonPassword.UserState.NotValid, logon.ValidateUser("x"))
+        ' A logon that succeeds starts the count again: two failures later the user is still enabled.
+        Assert.Equal(LogonPassword.UserState.Valid, logon.ValidateUser("secret1"))
+        Assert.Equal(LogonPassword.UserState.NotValid, logon.ValidateUser("x", False))
+        Using unexpected As Timer = Answer(Function(f) True, Sub(f) f.Close())
+            Assert.Equal(LogonPassword.UserState.NotValid, logon.ValidateUser("x"))
+        End Using
+        Assert.NotEqual("N", engine.GetValue("SELECT User_strEnabled FROM tblUser WHERE User_intUserNo = 7"))
         Assert.Equal(New Object() {LogonPassword.UserState.NotValid, "Logon(57153)"}, Answered(Function() logon.ValidateUser("x")))
         Assert.Equal("N", engine.GetValue("SELECT User_strEnabled FROM tblUser WHERE User_intUserNo = 7"))
     End Sub

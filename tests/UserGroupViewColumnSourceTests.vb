@@ -17,7 +17,7 @@ Public Class UserGroupViewColumnSourceTests
                 Assert.Equal({"Cost:12:", "Qty:11:Quantity"}, fields.Select(Function(f) f.FieldName & ":" & f.LangCode & ":" & f.LangString))
                 Assert.True(fields.All(Function(f) f.IsRestricted AndAlso f.FormName = Cabinet AndAlso Not f.IsVisible))
                 fields = UserGroupViewColumnSource.GetDefaultRestrictedFieldsHeadOffice(HeadOffice, engine, Nothing)
-                Assert.Equal({"Price:0:", "Supplier:0:"}, fields.Select(Function(f) f.FieldName & ":" & f.LangCode & ":" & f.LangString))
+                Assert.Equal({"Price:21:", "Supplier:22:"}, fields.Select(Function(f) f.FieldName & ":" & f.LangCode & ":" & f.LangString))
 
                 Assert.Equal({"Qty", "Other"}, UserGroupViewColumnSource.GetSelectedRestrictedFieldCodesFromUserGroupCode(Cabinet, engine, "G1"))
                 Assert.Equal({"Qty", "Other"}, UserGroupViewColumnSource.GetSelectedRestrictedFieldCodesFromUserID(Cabinet, engine, "5"))

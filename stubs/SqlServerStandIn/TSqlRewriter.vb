@@ -16,8 +16,7 @@ Friend Module TSqlRewriter
         s = DboPrefix(s)
         s = OwnDatabaseOnly(s, "COLUMNS", "TABLE_SCHEMA")
         s = ParameterNames(s)
-        s = ScopeIdentity(s)
-        s = IdentCurrent(s)
+        s = SessionIdentity(s)
         s = TopN(s)
         s = IsNullFunction(s)
         s = ConvertFunction(s)
@@ -57,13 +56,9 @@ Friend Module TSqlRewriter
                                " AND PARAMETER_NAME <> 'RETURN_VALUE'")
     End Function
 
-    Private Function ScopeIdentity(s As String) As String
-        Return Regex.Replace(s, "\bSCOPE_IDENTITY\s*\(\s*\)", "LAST_INSERT_ID()", Opt)
-    End Function
-
-    Private Function IdentCurrent(s As String) As String
-        Return Regex.Replace(s, "\bIDENT_CURRENT\s*\(\s*N?('\x01\d+')\s*\)",
-                             "(SELECT AUTO_INCREMENT - 1 FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = $1)", Opt)
+    ' @@IDENTITY, the session's last identity value (also one inserted by a procedure it called).
+    Private Function SessionIdentity(s As String) As String
+        Return Regex.Replace(s, "@@IDENTITY\b", "LAST_INSERT_ID()", Opt)
     End Function
 
     Private Function TopN(s As String) As String

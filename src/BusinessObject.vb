@@ -246,7 +246,6 @@ Public Class BusinessObject
     Public Function GetUsedPkCodes(TableFieldKey As String) As String
 
         Dim currentPkCodes As Dictionary(Of String, String) = Nothing
-        Dim retValue As String
 
         Dim pkCodes As New Text.StringBuilder
 
@@ -261,9 +260,7 @@ Public Class BusinessObject
             pkCodes.Append("|")
         Next
 
-        retValue = pkCodes.ToString.Trim("|"c)
-
-        Return retValue
+        Return pkCodes.ToString.Trim("|"c)
 
     End Function
 
@@ -1113,8 +1110,7 @@ Public Class BusinessObject
         For Each key In PlaceHolderDelegates.Keys
 
             If tmp.Contains(key) Then
-                Dim text As String = PlaceHolderDelegates(key).Invoke(Me)
-                tmp = tmp.Replace(key, text)
+                tmp = tmp.Replace(key, PlaceHolderDelegates(key).Invoke(Me))
             End If
 
         Next
@@ -1554,12 +1550,12 @@ Public Class BusinessObject
 
 
                 Dim PKWidth As Integer
-                Dim strLength As String = "SELECT CHARACTER_MAXIMUM_LENGTH " & _
+                Dim strQuery As String = "SELECT CHARACTER_MAXIMUM_LENGTH " & _
                                           " FROM INFORMATION_SCHEMA.COLUMNS " & _
                                           " WHERE TABLE_NAME = " & SQLServerStrLocal(TableName, False) & _
                                           " AND COLUMN_NAME = " & SQLServerStrLocal(CodeField, False)
 
-                Dim strNumericLength As Object = DBEngine.GetValue(strLength)
+                Dim strNumericLength As Object = DBEngine.GetValue(strQuery)
 
                 ' Default the PK length to 10
                 PKWidth = 10
@@ -1632,11 +1628,11 @@ Public Class BusinessObject
                 If blnFirstCode Then
 
                     If Me.IncludeBranchCodeInKey Then
-                        strLength = "SELECT Convert(NUMERIC, SUBSTRING(" & CodeField & ", " & strBranchCode.Length + 1 & ", " & PKLen & ")) as PK_ID   FROM " & TableName & _
+                        strQuery = "SELECT Convert(NUMERIC, SUBSTRING(" & CodeField & ", " & strBranchCode.Length + 1 & ", " & PKLen & ")) as PK_ID   FROM " & TableName & _
                                     "  WHERE SUBSTRING(" & CodeField & ", 1, " & strBranchCode.Length & ") = " & SQLServerStrLocal(strBranchCode, False) & _
                                     " ORDER BY PK_ID asc"
                     Else
-                        strLength = "SELECT Convert(NUMERIC, " & CodeField & ") as PK_ID   FROM " & TableName & _
+                        strQuery = "SELECT Convert(NUMERIC, " & CodeField & ") as PK_ID   FROM " & TableName & _
                                     "  WHERE IsNumeric(" & CodeField & ") = 1  AND PATINDEX('%[^0-9]%', " & CodeField & ") = 0 ORDER BY PK_ID asc"
                     End If
 
@@ -1645,7 +1641,7 @@ Public Class BusinessObject
                     Dim blnGapFound As Boolean = False
                     Dim gapCodes As New List(Of Decimal)
 
-                    If DBEngine.GetList(strLength, codeList) AndAlso Not codeList Is Nothing AndAlso codeList.RowCount > 0 Then
+                    If DBEngine.GetList(strQuery, codeList) AndAlso Not codeList Is Nothing AndAlso codeList.RowCount > 0 Then
                         codeList.MoveNext()
                         previousCode = CDec(codeList.FieldValueNoNull("PK_ID", 0))
 
@@ -2184,8 +2180,7 @@ Public Class BusinessObject
 
     ' Returns the list of errors found in the class' data for the given save mode
     Public Overridable Function IsValid(ByVal strSaveMode As String, Optional ByVal blnUseStrictChecking As Boolean = True) As List(Of BizObjectError)
-        Dim lstErrors As New List(Of BizObjectError)
-        Return lstErrors
+        Return New List(Of BizObjectError)
     End Function
 
     Public Class BizObjectError
@@ -2460,7 +2455,7 @@ Public Class BusinessObject
                 Return MAX_BIG
 
             Case "money"
-                Return 2147483647
+                Return MAX_INT
 
             Case "smallmoney"
                 ' actual max value 214748.3647

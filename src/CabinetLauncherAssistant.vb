@@ -22,8 +22,7 @@ Public Class CabinetLauncherAssistant
     Public Shared Function GetLauncherMsgId() As Integer
         Try
             '  CalrevelLaunchCabinet - Post to this message number when forwarding properties for processing.
-            Dim LauncherMsgId As Integer = CInt(RegisterWindowMessage("CalrevelLaunchCabinet"))
-            Return LauncherMsgId
+            Return CInt(RegisterWindowMessage("CalrevelLaunchCabinet"))
         Catch
             Return 0
         End Try

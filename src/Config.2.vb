@@ -1,5 +1,4 @@
 Imports System.IO
-Imports Calrevel.DB
 
 Namespace Global
 
@@ -43,13 +42,11 @@ Friend NotInheritable Class Config
         Select Case CStr(inputlist(0))
             Case "GetADOConnectString"
                 strAppNameIn = CStr(inputlist(1))
-                strFilePath = GetAdoConnectString(strAppNameIn, useAppPathAsRoot)
-                Return strFilePath
+                Return GetAdoConnectString(strAppNameIn, useAppPathAsRoot)
 
             Case "GetRDOConnectString"
                 strAppNameIn = CStr(inputlist(1))
-                strFilePath = GetRdoConnectString(strAppNameIn, useAppPathAsRoot)
-                Return strFilePath
+                Return GetRdoConnectString(strAppNameIn, useAppPathAsRoot)
 
             Case "WriteConfig"
                 Return String.Empty
@@ -68,20 +65,16 @@ Friend NotInheritable Class Config
                 Return GetConfigData(strAppNameIn, useAppPathAsRoot)
 
             Case "EncryptString"
-                strFilePath = CStr(inputlist(1))
-                Return VDFUtils.Encrypt(strFilePath)
+                Return VDFUtils.Encrypt(CStr(inputlist(1)))
 
             Case "DecryptString"
-                strFilePath = CStr(inputlist(1))
-                Return VDFUtils.Decrypt(strFilePath)
+                Return VDFUtils.Decrypt(CStr(inputlist(1)))
 
             Case "EncryptStringH"
-                strFilePath = CStr(inputlist(1))
-                Return VDFUtils.EncryptH(strFilePath)
+                Return VDFUtils.EncryptH(CStr(inputlist(1)))
 
             Case "DecryptStringH"
-                strFilePath = CStr(inputlist(1))
-                Return VDFUtils.DecryptH(strFilePath)
+                Return VDFUtils.DecryptH(CStr(inputlist(1)))
 
             Case "ReadConfigOverride"
                 strFileName = CStr(inputlist(1))

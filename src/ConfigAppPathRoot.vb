@@ -11,15 +11,12 @@ Friend Class ConfigAppPathRoot
     End Function
 
     Friend Overrides Function GetConfigData(ByVal appName As String) As String
-        Dim configData As String
-
         ' The override config file is looked up in the application path, not in a separate data
         ' folder.
         Dim configFileName As String = VDFUtils.GetOverrideVDFName(MyBase.GetAppPath(), appName)
-        Dim tmp As String = ""
-        VDFUtils.ReadConfig(configFileName, tmp)
+        Dim configData As String = ""
+        VDFUtils.ReadConfig(configFileName, configData)
 
-        configData = tmp
         Return configData
 
     End Function

@@ -11,11 +11,7 @@ Friend Class ConfigUser
 
     Protected Overrides Function GetDBControlFolder(ByVal appId As String) As String
 
-        Dim defaultAppDBFolder As String
-
-        defaultAppDBFolder = GetDBControlFolderName(appId)
-
-        Return defaultAppDBFolder
+        Return GetDBControlFolderName(appId)
 
     End Function
 

@@ -222,7 +222,7 @@ Public Class DataPack
         objBusObj = New BusinessObject()
 
         For lngIndex = 0 To objEng.ResultsNumCols - 1
-            objBusObj.PrSet(CType(objEng.ResultsColName(CInt(lngIndex)), String), objEng.ResultsValue(lngIndex))
+            objBusObj.PrSet(objEng.ResultsColName(CInt(lngIndex)), objEng.ResultsValue(lngIndex))
         Next
 
         ' Only the first row is read. Any further rows are discarded when the result set is
@@ -255,7 +255,7 @@ Public Class DataPack
         objBusObj = New BusinessObject()
 
         For lngIndex = 0 To objEng.ResultsNumCols - 1
-            objBusObj.PrSet(CType(objEng.ResultsColName(CInt(lngIndex)), String), objEng.ResultsValue(lngIndex))
+            objBusObj.PrSet(objEng.ResultsColName(CInt(lngIndex)), objEng.ResultsValue(lngIndex))
         Next
 
         objEng.ResultsClear()
@@ -281,7 +281,7 @@ Public Class DataPack
         While objEng.ResultsMoveNextRow
             objBusObj = New BusinessObject()
             For lngIndex = 0 To objEng.ResultsNumCols - 1
-                objBusObj.PrSet(CType(objEng.ResultsColName(CInt(lngIndex)), String), objEng.ResultsValue(lngIndex))
+                objBusObj.PrSet(objEng.ResultsColName(CInt(lngIndex)), objEng.ResultsValue(lngIndex))
             Next
             CollBusinessObject.Add(objBusObj)
         End While

@@ -321,10 +321,9 @@ Friend NotInheritable Class FileIO
 
     ''' <summary>get filename extension</summary>
     Public Shared Function GetFileExtension(ByVal fileName As String) As String
-        Dim Result As String = GetFileExtensionWithPeriod(fileName)
         ' Path.GetExtension keeps only the part from the last period, so this removes the leading
         ' period. "report.txt" gives "txt", and a name without an extension gives "".
-        Return Result.Replace(".", "")
+        Return GetFileExtensionWithPeriod(fileName).Replace(".", "")
     End Function
 
     ''' get filename extension
@@ -583,7 +582,7 @@ Friend NotInheritable Class FileIO
         Dim ace As System.Security.AccessControl.FileSystemAccessRule
         Dim ace1 As System.Management.ManagementObject
         Dim UNCPath() As String
-        Dim value As Boolean
+        Dim modified As Boolean
 
         Try
 
@@ -594,7 +593,7 @@ Friend NotInheritable Class FileIO
             Dim testPath As String = path
             UNCPath = Nothing
 
-            Dim wmiPath As String = Nothing
+            Dim wmiQuery As String = Nothing
             If path.StartsWith("\\") Then
                 ' A UNC path such as "\\srv\data\sub" becomes "srv\data\sub" and splits into
                 ' {"srv", "data", "sub"}: host first, share name second, then subfolders. Fewer
@@ -608,13 +607,13 @@ Friend NotInheritable Class FileIO
                 shareHostName = UNCPath(0)
                 ' Backslash and single quote are escaped because the share name is placed inside a
                 ' quoted WQL string literal.
-                wmiPath = "Select * From Win32_Share Where Name = '" & UNCPath(1).Replace("\", "\\").Replace("'", "\'") & "'"
+                wmiQuery = "Select * From Win32_Share Where Name = '" & UNCPath(1).Replace("\", "\\").Replace("'", "\'") & "'"
             End If
 
             Dim scope As String = "\\" & shareHostName & "\root\cimv2"
 
-            If Not String.IsNullOrEmpty(wmiPath) Then
-                Dim searcher As New System.Management.ManagementObjectSearcher(scope, wmiPath)
+            If Not String.IsNullOrEmpty(wmiQuery) Then
+                Dim searcher As New System.Management.ManagementObjectSearcher(scope, wmiQuery)
                 ' testPath takes the share's local path as seen on the remote host. If no share
                 ' has that name, testPath stays the original UNC path.
                 For Each share1 As Management.ManagementObject In searcher.Get
@@ -642,15 +641,15 @@ Friend NotInheritable Class FileIO
             Dim everyoneTrustee As System.Management.ManagementObject = New System.Management.ManagementClass("Win32_Trustee").CreateInstance()
             everyoneTrustee("SID") = everyone
 
-            Dim managementClass1 As New System.Management.ManagementClass("Win32_ACE")
-            ace1 = managementClass1.CreateInstance()
+            Dim aceClass As New System.Management.ManagementClass("Win32_ACE")
+            ace1 = aceClass.CreateInstance()
             ace1("AccessMask") = 2032127
             ace1("AceFlags") = 3
             ace1("AceType") = 0
             ace1("Trustee") = everyoneTrustee
 
-            Dim managementClass3 As New System.Management.ManagementClass("Win32_SecurityDescriptor")
-            Dim security As System.Management.ManagementObject = managementClass3.CreateInstance()
+            Dim securityDescriptorClass As New System.Management.ManagementClass("Win32_SecurityDescriptor")
+            Dim security As System.Management.ManagementObject = securityDescriptorClass.CreateInstance()
             security("ControlFlags") = 4
             security("DACL") = New System.Management.ManagementObject() {ace1}
 
@@ -693,8 +692,8 @@ Friend NotInheritable Class FileIO
             ' subfolders but not to files.
             Dim directorySecurity As System.Security.AccessControl.DirectorySecurity = System.IO.Directory.GetAccessControl(path)
             ace = New System.Security.AccessControl.FileSystemAccessRule(everyoneIdentifier, System.Security.AccessControl.FileSystemRights.ReadData Or System.Security.AccessControl.FileSystemRights.WriteData Or System.Security.AccessControl.FileSystemRights.AppendData Or System.Security.AccessControl.FileSystemRights.ReadExtendedAttributes Or System.Security.AccessControl.FileSystemRights.WriteExtendedAttributes Or System.Security.AccessControl.FileSystemRights.ExecuteFile Or System.Security.AccessControl.FileSystemRights.ReadAttributes Or System.Security.AccessControl.FileSystemRights.WriteAttributes Or System.Security.AccessControl.FileSystemRights.ReadPermissions, System.Security.AccessControl.InheritanceFlags.ContainerInherit, System.Security.AccessControl.PropagationFlags.None, System.Security.AccessControl.AccessControlType.Allow)
-            value = False
-            directorySecurity.ModifyAccessRule(System.Security.AccessControl.AccessControlModification.Add, ace, value)
+            modified = False
+            directorySecurity.ModifyAccessRule(System.Security.AccessControl.AccessControlModification.Add, ace, modified)
             System.IO.Directory.SetAccessControl(path, directorySecurity)
 
             exception = Nothing

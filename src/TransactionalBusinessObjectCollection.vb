@@ -124,7 +124,7 @@ Public MustInherit Class TransactionalBusinessObjectCollection(Of T As Transacti
                     OnAfterSaveBusinessObject(bizObj, afterDBString)
                     ' The object's own SQL reaches sb during this call, through ExecuteBuffer and
                     ' AddToBuffer.
-                    bizObj.Save(Me.SaveMode(CType(bizObj, Calrevel.Common.BusinessObject)), afterDBString) 'call the specialised business object save function
+                    bizObj.Save(Me.SaveMode(bizObj), afterDBString) 'call the specialised business object save function
 
                 End If
             Next

@@ -41,11 +41,10 @@ Public Class WebHelpService
         End If
 
         ' Append query string
-        Dim result As New Uri(builder.Uri, String.Format("api?appCode={0}&objectId={1}&ietfTag={2}", _
+        Return New Uri(builder.Uri, String.Format("api?appCode={0}&objectId={1}&ietfTag={2}", _
                                                          appCode, _
                                                          objectId, _
                                                          ietfTag))
-        Return result
     End Function
 
     ''' <summary>

@@ -247,20 +247,19 @@ Friend Class ConfigBase
     Friend Overridable Function GetIniSection(ByRef sectionName As String, ByRef iniFile As String) As String _
         Implements IConfigProvider.GetIniSection
 
-        Dim strIniSection As String = ""
-        Dim lineCount As Integer
+        Dim charCount As Integer
         Dim numChars As Integer = 1024
 
         'Loop through and read a section value with a size double the previous
         Do
             Dim buffer As String = New String(Chr(0), numChars)
-            lineCount = ConfigBase.NativeMethods.GetPrivateProfileSection(sectionName, buffer, numChars, iniFile)
+            charCount = ConfigBase.NativeMethods.GetPrivateProfileSection(sectionName, buffer, numChars, iniFile)
 
             'Assign the string if return value is not equal to numChars-2
-            If lineCount <> numChars - 2 Then
+            If charCount <> numChars - 2 Then
                 ' The kept text is the section's key=value lines separated by NUL characters.
                 ' GetAppSwitch splits on NUL and trims trailing ones.
-                buffer = Left$(buffer, lineCount)
+                buffer = Left$(buffer, charCount)
                 Return buffer
             End If
             numChars = numChars * 2
@@ -570,9 +569,7 @@ localRead:
     End Function
 
     Private Function GetDBControlFolderForDBType(ByVal databaseType As String) As String
-        Dim dbControlFolder As String = Me.GetDBControlFolderName(databaseType)
-
-        Return dbControlFolder
+        Return Me.GetDBControlFolderName(databaseType)
     End Function
 
 
@@ -1174,8 +1171,8 @@ localRead:
                     logFile.WriteLine("")
                     Return True
                 End If
-            Catch e0 As Exception
-                LogMessageToEventLog(appName, message, ConvertMessageArray(CType(messageArray, Object())), e0.Message)
+            Catch ex As Exception
+                LogMessageToEventLog(appName, message, ConvertMessageArray(CType(messageArray, Object())), ex.Message)
                 Return False
             End Try
         Finally

@@ -9,12 +9,12 @@ Friend Class ConfigProgFiles
     ''' throws, the base behaviour runs instead.
     ''' </summary>
     Protected Overrides Sub CopySampleIniIfExists(ByVal targetFileName As String, ByVal appName As String)
-        Dim tmp As String
+        Dim sampleFileName As String
         If File.Exists(targetFileName) Then Return
-        tmp = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Calrevel\Config\Sample_" + appName + ".ini"
-        If File.Exists(tmp) Then
+        sampleFileName = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\Calrevel\Config\Sample_" + appName + ".ini"
+        If File.Exists(sampleFileName) Then
             Try
-                File.Copy(tmp, targetFileName)
+                File.Copy(sampleFileName, targetFileName)
             Catch ex As System.Exception
                 MyBase.CopySampleIniIfExists(targetFileName, appName)
             End Try

@@ -90,16 +90,16 @@ Public Class FormSettings
        End Function
 
 	Public Function PersistToDB(ByVal DBEngine As DCEngine) As Boolean
-		Dim bTrim As Boolean
+		Dim bHasSettings As Boolean
            Dim intRetVal As Integer = -1
-           Dim xmlDoc As XmlDocument = GetXML(Me, "formsettings", bTrim)
+           Dim xmlDoc As XmlDocument = GetXML(Me, "formsettings", bHasSettings)
            Dim strData As String
            Dim sw As New System.IO.StringWriter
            Dim xmlTW As New System.Xml.XmlTextWriter(sw)
            strData = ""
-           ' Data stays empty unless GetXML set bTrim. LoadFromDB reads an empty string back as
+           ' Data stays empty unless GetXML set bHasSettings. LoadFromDB reads an empty string back as
            ' no settings.
-           If bTrim Then
+           If bHasSettings Then
                xmlDoc.WriteTo(xmlTW)
                sw.Flush()
                strData = sw.ToString

@@ -334,7 +334,7 @@ Public Class HelpAbout
     Private Function GetProductVersioning() As String
         Dim objDBCommon As DCEngine = Nothing
         Dim strSQL As String = ""
-        Dim strUser As String = ""
+        Dim strProductDetails As String = ""
 
         Try
 
@@ -347,22 +347,22 @@ Public Class HelpAbout
 
                 If objDBCommon.ResultsMoveNextRow Then
 
-                    If strUser = "" Then
-                        strUser = CStr(strUser & objDBCommon.ResultsValueNoNull("Product_strCode") & ",")
+                    If strProductDetails = "" Then
+                        strProductDetails = CStr(strProductDetails & objDBCommon.ResultsValueNoNull("Product_strCode") & ",")
                     Else
-                        strUser = CStr("," & strUser & objDBCommon.ResultsValueNoNull("Product_strCode") & ",")
+                        strProductDetails = CStr("," & strProductDetails & objDBCommon.ResultsValueNoNull("Product_strCode") & ",")
                     End If
 
-                    strUser = CStr(strUser & objDBCommon.ResultsValueNoNull("Product_strVersion") & ",")
-                    strUser = CStr(strUser & objDBCommon.ResultsValueNoNull("Product_strBuild") & ",")
-                    strUser = CStr(strUser & objDBCommon.ResultsValueNoNull("Product_strBuildDate") & ",")
-                    strUser = CStr(strUser & objDBCommon.ResultsValueNoNull("Product_strHotfixesApplied") & ",")
-                    strUser = CStr(strUser & objDBCommon.ResultsValueNoNull("Product_dtmLastChange"))
+                    strProductDetails = CStr(strProductDetails & objDBCommon.ResultsValueNoNull("Product_strVersion") & ",")
+                    strProductDetails = CStr(strProductDetails & objDBCommon.ResultsValueNoNull("Product_strBuild") & ",")
+                    strProductDetails = CStr(strProductDetails & objDBCommon.ResultsValueNoNull("Product_strBuildDate") & ",")
+                    strProductDetails = CStr(strProductDetails & objDBCommon.ResultsValueNoNull("Product_strHotfixesApplied") & ",")
+                    strProductDetails = CStr(strProductDetails & objDBCommon.ResultsValueNoNull("Product_dtmLastChange"))
 
                 End If
             End If
 
-            GetProductVersioning = strUser
+            GetProductVersioning = strProductDetails
 
         Catch ex As Exception
 

@@ -129,13 +129,13 @@ Friend NotInheritable Class IOUtils
     End Sub
 
     Friend Shared Function OpenStreamWriter(ByVal filePath As String, ByRef errorMessage As String) As StreamWriter
-        Dim retDelegate As TextWriter = Nothing
+        Dim writer As TextWriter = Nothing
         Dim Begin As DateTime = Now
 
         Do
             Try
-                retDelegate = File.AppendText(filePath)
-                Return CType(retDelegate, StreamWriter)
+                writer = File.AppendText(filePath)
+                Return CType(writer, StreamWriter)
             Catch ex As Exception
                 errorMessage = ex.Message
                 Dim secElapsed As TimeSpan

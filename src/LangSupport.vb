@@ -976,8 +976,8 @@ Public Class LangSupport
         Dim vntList As Object
         Dim strSQLQuery As String
 
-        Dim intColumnMax As Integer
-        intColumnMax = -1
+        Dim intRowMax As Integer
+        intRowMax = -1
 
         If IsNothing(DBEngine) = True Then
             Return Nothing
@@ -1011,12 +1011,12 @@ Public Class LangSupport
 
         While DBEngine.ResultsMoveNextRow
             ' Starting at -1 makes the first row index 0.
-            intColumnMax = intColumnMax + 1
-            ReDim Preserve vntList(2, intColumnMax)
-            vntList(0, intColumnMax) = DBEngine.ResultsValueNoNull("vcName")
+            intRowMax = intRowMax + 1
+            ReDim Preserve vntList(2, intRowMax)
+            vntList(0, intRowMax) = DBEngine.ResultsValueNoNull("vcName")
             ' The text comes from section "Lookup" by nValue_LCode, with vcValue as the
             ' fallback.
-            vntList(1, intColumnMax) = GetLangSectionTextEx("Lookup", DBEngine.ResultsValueNoNull("nValue_LCode"), DBEngine.ResultsValueNoNull("vcValue"))
+            vntList(1, intRowMax) = GetLangSectionTextEx("Lookup", DBEngine.ResultsValueNoNull("nValue_LCode"), DBEngine.ResultsValueNoNull("vcValue"))
         End While
 
         DBEngine.ResultsClear()
@@ -1385,8 +1385,8 @@ Public Class LangSupport
     Private Function GetXmlPhrase(ByVal section As String, ByVal key As String, ByVal LangName As String,
                                   ByVal IgnoreStdEnglish As Boolean, Optional isStringKey As Boolean = False) As String
 
-        Dim baseDictCustom As Dictionary(Of String, String)
-        Dim implietDict As Dictionary(Of String, String)
+        Dim langDictCustom As Dictionary(Of String, String)
+        Dim langDict As Dictionary(Of String, String)
         Dim baseDict As LangDictionary
         Dim suppliedDict As LangDictionary
         Dim englishDict As LangDictionary
@@ -1422,7 +1422,7 @@ Public Class LangSupport
         '' Try to load the files if not already loaded.
 
         ' Get the an optional dictionary suplied by the caller
-        Dim theSuppliedLang As String = "", qualifiedFilename As String
+        Dim suppliedPhrase As String = "", qualifiedFilename As String
 
         ' A named language is looked up in the store under its file name as SelectLanguage
         ' builds it. Nothing is loaded here. When no entry exists under that name, the search continues
@@ -1432,15 +1432,15 @@ Public Class LangSupport
             qualifiedFilename = m_strLangPath & UCase(LangName & "_" & _applicationSuffix) & ".XML"
             suppliedDict = GetLangDictionaryFromStore(qualifiedFilename)
             If Not suppliedDict Is Nothing Then
-                implietDict = suppliedDict.Language
-                baseDictCustom = suppliedDict.LanguageCustom
+                langDict = suppliedDict.Language
+                langDictCustom = suppliedDict.LanguageCustom
                 ' look in the announced custom dictionary first
-                If XmlGetPhraseFromFile(baseDictCustom, theSuppliedLang, section, normKey) Then
-                    Return theSuppliedLang
-                ElseIf Not implietDict.Equals(baseDictCustom) Then
-                    If XmlGetPhraseFromFile(implietDict, theSuppliedLang, section, normKey) Then
+                If XmlGetPhraseFromFile(langDictCustom, suppliedPhrase, section, normKey) Then
+                    Return suppliedPhrase
+                ElseIf Not langDict.Equals(langDictCustom) Then
+                    If XmlGetPhraseFromFile(langDict, suppliedPhrase, section, normKey) Then
                         ' look in the announced base dictionary 
-                        Return theSuppliedLang
+                        Return suppliedPhrase
                     End If
                 End If
             End If
@@ -1454,21 +1454,21 @@ Public Class LangSupport
             'Try other langauges
             Return String.Empty
         End If
-        implietDict = userDictionary.Language
-        baseDictCustom = userDictionary.LanguageCustom
+        langDict = userDictionary.Language
+        langDictCustom = userDictionary.LanguageCustom
 
-        If implietDict Is Nothing AndAlso baseDictCustom Is Nothing Then
+        If langDict Is Nothing AndAlso langDictCustom Is Nothing Then
             'Try other langauges
             Return String.Empty
         End If
 
         ' look in the custom dictionary first
-        If XmlGetPhraseFromFile(baseDictCustom, phrase, section, normKey) Then
+        If XmlGetPhraseFromFile(langDictCustom, phrase, section, normKey) Then
             'Return the custom text according to the custom language
             Return phrase
-        ElseIf Not implietDict.Equals(baseDictCustom) Then
+        ElseIf Not langDict.Equals(langDictCustom) Then
             ' look in the base dictionary
-            If XmlGetPhraseFromFile(implietDict, phrase, section, normKey) Then
+            If XmlGetPhraseFromFile(langDict, phrase, section, normKey) Then
                 Return phrase
             End If
         End If
@@ -1485,7 +1485,7 @@ Public Class LangSupport
             bestDictionary = baseDict.LanguageCustom
         End If
 
-        If Not bestDictionary Is Nothing AndAlso Not baseDictCustom.Equals(bestDictionary) AndAlso XmlGetPhraseFromFile(bestDictionary, phrase, section, normKey) Then
+        If Not bestDictionary Is Nothing AndAlso Not langDictCustom.Equals(bestDictionary) AndAlso XmlGetPhraseFromFile(bestDictionary, phrase, section, normKey) Then
             Return phrase
         End If
 
@@ -1494,7 +1494,7 @@ Public Class LangSupport
             bestDictionary = baseDict.Language
         End If
 
-        If Not bestDictionary Is Nothing AndAlso Not implietDict.Equals(bestDictionary) AndAlso XmlGetPhraseFromFile(bestDictionary, phrase, section, normKey) Then
+        If Not bestDictionary Is Nothing AndAlso Not langDict.Equals(bestDictionary) AndAlso XmlGetPhraseFromFile(bestDictionary, phrase, section, normKey) Then
             Return phrase
         End If
 
@@ -1505,7 +1505,7 @@ Public Class LangSupport
             bestDictionary = englishDict.LanguageCustom
         End If
 
-        If Not bestDictionary Is Nothing AndAlso Not baseDictCustom.Equals(bestDictionary) AndAlso XmlGetPhraseFromFile(bestDictionary, phrase, section, normKey) Then
+        If Not bestDictionary Is Nothing AndAlso Not langDictCustom.Equals(bestDictionary) AndAlso XmlGetPhraseFromFile(bestDictionary, phrase, section, normKey) Then
             Return phrase
         End If
 
@@ -1514,7 +1514,7 @@ Public Class LangSupport
             bestDictionary = englishDict.Language
         End If
 
-        If Not bestDictionary Is Nothing AndAlso Not implietDict.Equals(bestDictionary) AndAlso XmlGetPhraseFromFile(bestDictionary, phrase, section, normKey) Then
+        If Not bestDictionary Is Nothing AndAlso Not langDict.Equals(bestDictionary) AndAlso XmlGetPhraseFromFile(bestDictionary, phrase, section, normKey) Then
             Return phrase
         End If
 

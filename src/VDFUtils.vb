@@ -63,11 +63,11 @@ Friend NotInheritable Class VDFUtils
 
     End Function
 
-    Friend Shared Function EncryptH(ByVal encryptedData As String) As String
+    Friend Shared Function EncryptH(ByVal sourceData As String) As String
         Dim data As String
         Dim I, J As Integer
 
-        data = Encrypt(encryptedData)
+        data = Encrypt(sourceData)
 
         EncryptH = Space(Len(data) * 2)
 
@@ -249,7 +249,7 @@ Friend NotInheritable Class VDFUtils
         br = Nothing
         Dim c As ConfigInfo
         c = New ConfigInfo
-        Dim thisLine As Short
+        Dim itemLength As Short
         output = ""
 
         Try
@@ -261,11 +261,11 @@ Friend NotInheritable Class VDFUtils
                 End If
                 br = New BinaryReader(File.Open(configFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
                 Do While br.BaseStream.Position < br.BaseStream.Length
-                    thisLine = CInt(br.ReadInt16())
-                    c.Name = New String(br.ReadChars(thisLine))
+                    itemLength = br.ReadInt16()
+                    c.Name = New String(br.ReadChars(itemLength))
 
-                    thisLine = CInt(br.ReadInt16())
-                    c.Value = New String(br.ReadChars(thisLine))
+                    itemLength = br.ReadInt16()
+                    c.Value = New String(br.ReadChars(itemLength))
 
                     If Len(output) = 0 Then
                         output = "|"

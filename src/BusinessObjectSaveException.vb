@@ -21,7 +21,7 @@ Public Class BusinessObjectSaveException
         Me.DBErrorNumbers = DBErrorNumbers
     End Sub
 
-    Private m_DBErrorType As Data.DBErrorType = 0
+    Private m_DBErrorType As Data.DBErrorType = Calrevel.Data.DBErrorType.NONE
     Private m_listDBErrorNumbers As List(Of Integer)
 
     Public Property DBErrorType() As Data.DBErrorType

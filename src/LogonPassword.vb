@@ -277,7 +277,7 @@ ErrLabel:
 		
 		'initilize parameters to their defaults
 		If mboolPINMode Then
-			mintMinLength = 4
+			mintMinLength = PIN_LENGTH
 		Else
 			mintMinLength = 0
 		End If
@@ -448,7 +448,6 @@ ErrLabel:
 	
 	Private Sub mfPassword_SetForm() Handles mfPassword.SetForm
 		Dim idMsgOffset As Integer
-		Dim fPassword As frmPassword
 
 		If mboolPINMode Then
 			idMsgOffset = 100
@@ -456,9 +455,7 @@ ErrLabel:
 			idMsgOffset = 0
 		End If
 		
-		fPassword = mfPassword
-		
-		With fPassword
+		With mfPassword
 			.Text = mobjMadLanguage.GetLangTextEx(idMsgOffset + 1, "Calrevel " & mstrMode & " Change")
 			.lblUser.Text = mobjMadLanguage.GetLangTextEx(10, "User")
 			If mboolShowUserId Then
@@ -484,8 +481,6 @@ ErrLabel:
 			.cmdOK.Text = mobjMadLanguage.GetLangTextEx(150, "OK")
 			.cmdCancel.Text = mobjMadLanguage.GetLangTextEx(160, "Cancel")
 		End With
-		
-		fPassword = Nothing
 	End Sub
 	
 	Private Function Validate() As Boolean
@@ -564,7 +559,7 @@ ErrLabel:
 		boolOK = GetPasswordSettings()
 		
 		If boolOK Then
-			boolOK = CBool(Len(strPIN) = mintMinLength And IsNumeric(strPIN))
+			boolOK = Len(strPIN) = mintMinLength And IsNumeric(strPIN)
 			If Not boolOK Then
 				mvarMsgFields(1) = CStr(mintMinLength)
 				mobjMadLanguage.DispLangMsg(57066, MsgBoxStyle.Information, 20000, mvarMsgFields)
@@ -588,7 +583,7 @@ ErrLabel:
 		boolOK = GetPasswordSettings()
 		
 		If boolOK And mintMinLength > 0 Then
-			boolOK = CBool(Len(strPassword) >= mintMinLength)
+			boolOK = Len(strPassword) >= mintMinLength
 			If Not boolOK Then
 				'Minimum length requirement does not meet system
 				mvarMsgFields(1) = CStr(mintMinLength)
@@ -609,7 +604,7 @@ ErrLabel:
 		End If
 		
 		If boolOK And mintMinAlpha > 0 Then
-			boolOK = CBool(intCharCount >= mintMinAlpha)
+			boolOK = intCharCount >= mintMinAlpha
 			If Not boolOK Then
 				'Must contain atleast %n alphas
 				mvarMsgFields(1) = CStr(mintMinAlpha)
@@ -618,7 +613,7 @@ ErrLabel:
 		End If
 		
 		If boolOK And mintMinNumeric > 0 Then
-			boolOK = CBool(intNumericCount >= mintMinNumeric)
+			boolOK = intNumericCount >= mintMinNumeric
 			If Not boolOK Then
 				'Must contain atleast %n numerics
 				mvarMsgFields(1) = CStr(mintMinNumeric)

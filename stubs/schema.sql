@@ -28,7 +28,7 @@ CREATE TABLE tblBoGroupMember (
 
 INSERT INTO tblCinema VALUES ('0001', 'Calrevel Central', '01', 'LIC-0001');
 
--- BusinessObject key creation (D5) and stored procedures (D6). A procedure's non-zero return code (SQL Server's
+-- BusinessObject key creation and stored procedures. A procedure's non-zero return code (SQL Server's
 -- RETURN n) is the OUT parameter RETURN_VALUE, declared last; the stand-in reads it (see SqlServerStandInCommand).
 CREATE TABLE tblBoKey (
   BoKey_strCode varchar(4) NOT NULL PRIMARY KEY,
@@ -133,7 +133,7 @@ END;;
 
 DELIMITER ;
 
--- Collections, DataPack, auditing and the data helpers (issue 5)
+-- Collections, DataPack, auditing and the data helpers
 CREATE TABLE tblAuditLog (
   Aud_dtmDateTime datetime,
   User_intUserNo int,
@@ -158,7 +158,7 @@ CREATE TABLE tblCollLog (
   Log_strText varchar(50)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
--- Language, dialogs, view columns and form settings (issue 6).
+-- Language, dialogs, view columns and form settings.
 CREATE TABLE tblLanguage (
   Lang_strCode varchar(10) NOT NULL PRIMARY KEY,
   Lang_strINIFile varchar(50),

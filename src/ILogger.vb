@@ -1,14 +1,10 @@
 #Region " Imports "
 #End Region
 
-Namespace Global
-
 ''' <summary>
-''' These values match the public Calrevel.Common.LogLevel one for one.
+''' Each severity is a single bit, so it can be tested against an EnabledLogLevels mask with And.
 ''' </summary>
-Friend Enum LogLevel
-   'TraceEventType has a value for Verbose = 0, which does not fit
-   ' cleanly into a set of "flags"
+Public Enum LogLevel
    Critical = 1
    [Error] = 2
    Warning = 4
@@ -17,11 +13,11 @@ Friend Enum LogLevel
 End Enum
 
 ''' <summary>
-''' Each level ORs in every more severe bit: Error = 3, Warning = 7, Information = 15 and Trace =
-''' 31. All = -1 sets every bit.
+''' Example: Warning = 1 Or 2 Or 4 = 7, so enabling Warning also enables Error and Critical but not
+''' Information (8).
 ''' </summary>
 <Flags()> _
-Friend Enum EnabledLogLevels
+Public Enum EnabledLogLevels
    Off = 0
    Critical = 1
    [Error] = Critical Or 2
@@ -31,7 +27,7 @@ Friend Enum EnabledLogLevels
    All = -1
 End Enum
 
-Friend Interface ILogger
+Public Interface ILogger
    Property Level() As EnabledLogLevels
 
    Sub Write(ByVal severity As LogLevel, ByVal message As String)
@@ -39,5 +35,3 @@ Friend Interface ILogger
    Sub WriteException(ByVal severity As LogLevel, ByVal ex As Exception, ByVal message As String, Optional ByVal includeStackTrace As Boolean = True)
 
 End Interface
-
-End Namespace

@@ -1,10 +1,14 @@
 #Region " Imports "
 #End Region
 
+Namespace Global
+
 ''' <summary>
-''' Each severity is a single bit, so it can be tested against an EnabledLogLevels mask with And.
+''' These values match the public Calrevel.Common.LogLevel one for one.
 ''' </summary>
-Public Enum LogLevel
+Friend Enum LogLevel
+   'TraceEventType has a value for Verbose = 0, which does not fit
+   ' cleanly into a set of "flags"
    Critical = 1
    [Error] = 2
    Warning = 4
@@ -13,11 +17,11 @@ Public Enum LogLevel
 End Enum
 
 ''' <summary>
-''' Example: Warning = 1 Or 2 Or 4 = 7, so enabling Warning also enables Error and Critical but not
-''' Information (8).
+''' Each level ORs in every more severe bit: Error = 3, Warning = 7, Information = 15 and Trace =
+''' 31. All = -1 sets every bit.
 ''' </summary>
 <Flags()> _
-Public Enum EnabledLogLevels
+Friend Enum EnabledLogLevels
    Off = 0
    Critical = 1
    [Error] = Critical Or 2
@@ -27,7 +31,7 @@ Public Enum EnabledLogLevels
    All = -1
 End Enum
 
-Public Interface ILogger
+Friend Interface ILogger
    Property Level() As EnabledLogLevels
 
    Sub Write(ByVal severity As LogLevel, ByVal message As String)
@@ -35,3 +39,5 @@ Public Interface ILogger
    Sub WriteException(ByVal severity As LogLevel, ByVal ex As Exception, ByVal message As String, Optional ByVal includeStackTrace As Boolean = True)
 
 End Interface
+
+End Namespace

@@ -142,7 +142,7 @@ Public Class DataPackTests
             pack.SetTable("tblCollItem")
             pack.SetPrimaryKey("Item_strCode")
             Assert.True(pack.GetTableStructureInfo())
-            Assert.Equal({10, 2147483647, -1}, {pack.GetFieldLen("Item_strCode"), pack.GetFieldLen("Item_intQty"), pack.GetFieldLen("Item_strNone")})
+            Assert.Equal({10, Integer.MaxValue, -1}, {pack.GetFieldLen("Item_strCode"), pack.GetFieldLen("Item_intQty"), pack.GetFieldLen("Item_strNone")})
             Assert.Equal(32767, DataPack.GetMaxWholeValue("smallint", 5, 0))
             Assert.Equal("0000000001", pack.GetNewCode("tblCollItem", "Item_strCode"))
 
